@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.Xml
 Imports Newtonsoft.Json
 
-Namespace DraraRel
+Namespace PelleNoer
 Partial Public Class Converter
 
 	''' <summary>Processes all language-specific properties for the given element node.</summary>

@@ -4,11 +4,10 @@ Imports System.IO
 Imports System.Xml
 Imports System.Data.Common
 
-Namespace DraraRel
+Namespace PelleNoer
 Partial Public Class Converter
 	Private bCodeBaseLoaded As Boolean
 
-	Private WithEvents oCodeBase As XmlDocument
 	Private p_prodname As String
 	Private p_ver As String
 

@@ -4,7 +4,7 @@ Imports System.Xml
 Imports System.Runtime.InteropServices
 Imports Newtonsoft.Json
 
-Namespace DraraRel
+Namespace PelleNoer
 Partial Public Class Converter
     Dim ewPrpDefaultValue As String = ""
 
@@ -218,8 +218,8 @@ Partial Public Class Converter
                 ' All four attributes must be non-empty. A table without a master link adds
                 ' nothing.
                 If sTbl <> "" And sMaster <> "" And sMasterFld <> "" And sDetailFld <> "" Then
-                    aMaster = sMasterFld.Split(","c, StringSplitOptions.None)
-                    aDetail = sDetailFld.Split(","c, StringSplitOptions.None)
+                    aMaster = sMasterFld.Split(","c)
+                    aDetail = sDetailFld.Split(","c)
                     ' Fields are paired by position, e.g. TblMasterFld "ID,Code" with TblDetailFld
                     ' "MID,MCode" gives ID/MID and Code/MCode. Unequal counts drop the whole link.
                     ' Parts are not trimmed, so "A, B" keeps the leading space.

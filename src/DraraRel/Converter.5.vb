@@ -8,7 +8,7 @@ Imports Newtonsoft.Json
 Imports Microsoft.ClearScript
 Imports Microsoft.ClearScript.V8
 
-Namespace DraraRel
+Namespace PelleNoer
 Partial Public Class Converter
 #Region "Class level declarations"
 

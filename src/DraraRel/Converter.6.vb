@@ -7,7 +7,7 @@ Imports System.Xml
 Imports System.Security.Cryptography
 Imports Newtonsoft.Json.Linq
 
-Namespace DraraRel
+Namespace PelleNoer
 Partial Public Class Converter
 
     ''' <summary>

@@ -6,7 +6,7 @@ Imports System.IO
 Imports System.Xml
 Imports Newtonsoft.Json
 
-Namespace DraraRel
+Namespace PelleNoer
 
     Partial Public Class Converter
         ''' <summary>

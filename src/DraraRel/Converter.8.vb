@@ -6,7 +6,7 @@ Imports System.Security.Cryptography
 Imports Newtonsoft.Json
 Imports Microsoft.Win32
 
-Namespace DraraRel
+Namespace PelleNoer
 
 Partial Public Class Converter
 
@@ -151,6 +151,12 @@ Partial Public Class Converter
             Return result
         End Function
     End Structure
+
+    ' Product types in the numbering that SetupIntVersion gives m_TargetPrdType.
+    Private Enum PrdType
+        ASPNET = 1
+        PHP = 2
+    End Enum
 
 End Class
 

@@ -9,34 +9,10 @@ Imports System.Globalization
 Imports Microsoft.VisualBasic.VBMath
 Imports System.Math
 
-Namespace DraraRel
+Namespace PelleNoer
 Partial Public Class Converter
 
 
-#Region "Declarations"
-
-
-    'Input parameters
-    Private m_SourceName As String
-    Private m_SourceIntName As String
-    Private m_TargetName As String
-    Private m_TargetIntName As String
-    Private m_SourceMjVer As Integer
-    Private m_SourceMnVer As Integer
-    Private m_SourceIntVer As Integer
-    Private m_SourcePrdType As Integer
-    Private m_SourceLangType As Integer
-    Private m_TargetIntVer As Integer
-    Private m_TargetPrdType As Integer
-    Private m_TargetLangType As Integer
-    Private m_AllowUpgrade As Boolean
-    Private m_UpgradeRequired As Boolean
-    Private m_OutExt As String
-    Private m_TargetMjVer As Integer
-
-#End Region
-    Private m_ProdVer() As ewProductVersion
-    Private m_PrpSpec() As ewPropertySpec
 
 
 #Region "Select Tables & Fields"

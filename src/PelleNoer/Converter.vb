@@ -14,7 +14,6 @@ Namespace PelleNoer
 
 <ClassInterface(ClassInterfaceType.AutoDual)>
 Partial Public Class Converter
-    Private ewPrpDefaultValue As String
 
     Private oXmlDoc As XmlDocument
     Private _oCodeBase As XmlDocument
@@ -31,52 +30,28 @@ Partial Public Class Converter
             _oCodeBase = value
         End Set
     End Property
-    Private bCodeBaseLoaded As Boolean
     Private oXmlRoot As XmlElement
     Private oXmlNode As XmlNode
     Private oXmlRelatedDocImport As XmlDocument
     Private oXmlRelatedRootImport As XmlElement
     Private oXmlRelatedDocSave As XmlDocument
     Private oXmlRelatedRootSave As XmlElement
-    Private currentXmlDoc As XmlDocument
-    Private m_SourceProduct As String
-    Private m_SourceLogo As String
     Private m_SourceName As String
     Private m_SourceIntName As String
     Private m_TargetName As String
     Private m_TargetIntName As String
     Private m_SourceMjVer, m_SourceMnVer As Integer
-    Private m_SourceVersion As String
     Private m_SourceIntVer As Integer
     Private m_SourcePrdType, m_SourceLangType As Integer
     Private m_TargetIntVer As Integer
     Private m_TargetPrdType, m_TargetLangType As Integer
     Private m_AllowUpgrade, m_UpgradeRequired As Boolean
     Private m_OutFile, m_OutExt As String
-    Private m_NodeType As String
-    Private m_CurTable, m_CurField As String
-    Private m_FirstCombo() As String
-    Private m_SecondCombo() As String
-    Private m_TargetProduct As String
-    Private m_TargetLogo As String
-    Private m_TargetVersion As String
     Private m_TargetMjVer As Integer
     Private m_TargetMnVer As Integer
-    Private m_ErrorMessage As String
-    Private p_prodname As String
-    Private p_ver As String
-    Private p_DefaultDateFormat As String
 
     Private m_ProdVer() As ewProductVersion
     Private m_PrpSpec() As ewPropertySpec
-    Private ImportReportProject As String
-    Private RemoveGanttCharts As String
-    Private Convert3dCharts As String
-    Private RemoveUnsupportedReports As String
-    Private UpdateReportProject As String
-    Private ReportProjectFolder As String
-    Private m_MasterDetails() As AGMasterDetail
-    Private m_MasterDetailCount As Integer
 
     '=== Properties ====================================================================================================
 
