@@ -218,7 +218,7 @@ Partial Public Class Converter
 					'build new connection string
 					tmpConnstr = ""
 					If m_TargetLangType = 1 Then tmpConnstr &= "Driver={MySQL ODBC 5.1 Driver};"
-					tmpConnstr = "Server=" & tmpDBHost & ";"
+					tmpConnstr &= "Server=" & tmpDBHost & ";"
 					If tmpDBPort <> "" Then
 						tmpConnstr &= "Port=" & tmpDBPort & ";"
 					End If
@@ -230,7 +230,7 @@ Partial Public Class Converter
 					'build new connection string
 					tmpConnstr = ""
 					If m_TargetLangType = 1 Then tmpConnstr = "Driver={PostgreSQL Unicode};"
-					tmpConnstr = "Server=" & tmpDBHost & ";"
+					tmpConnstr &= "Server=" & tmpDBHost & ";"
 					If tmpDBPort <> "" Then
 						tmpConnstr &= "Port=" & tmpDBPort & ";"
 					End If
@@ -389,9 +389,9 @@ Partial Public Class Converter
 				If m_TargetLangType = 3 Then
 					For Each oChild2 As XmlNode In oChild.ChildNodes
 						If oChild2.Name.ToLower = "extproject" Then
-							For Each oChild3 As XmlNode In oChild.ChildNodes
+							For Each oChild3 As XmlNode In oChild2.ChildNodes
 								If oChild3.Name.ToLower = "extdatabase" Then
-									For Each oChild4 As XmlNode In oChild.ChildNodes
+									For Each oChild4 As XmlNode In oChild3.ChildNodes
 										If oChild4.Name.ToLower = "exttable" Then
 											tmpTable = CType(oChild4, XmlElement).GetAttribute("TblName")
 											If tmpTable.Contains(".") Then

@@ -103,7 +103,7 @@ Partial Public Class Converter
 		' Function mapping for each language
 		arrFn = New String()() {New String() {"", "UCase", "LCase", "", "Server.HtmlEncode", "Server.UrlEncode", "", "Trim", "LTrim", "RTrim"}, _
 			New String() {"", "strtoupper", "strtolower", "htmlentities", "htmlspecialchars", "urlencode", "rawurlencode", "trim", "ltrim", "rtrim"}, _
-			New String() {".ToString()", ".ToUpper()", ".ToLower()", "", "", "", ".Trim()", "", ""}}
+			New String() {".ToString()", ".ToUpper()", ".ToLower()", "", "", "", "", ".Trim()", "", ""}}
 		' src and target must each be 1 to 3, one per row of arrFn. Outside that range fn is
 		' returned unchanged. Inside it, an unmatched fn returns "".
 		If src >= 1 And src <= arrFn.GetUpperBound(0) + 1 And target >= 1 And target <= arrFn.GetUpperBound(0) + 1 Then
