@@ -76,10 +76,10 @@ Partial Public Class Converter
                                 oExtension = currentXmlDoc.CreateElement("ExtProject")
                                 oChildNode.AppendChild(oExtension)
                                 ' The Container extension gets an ExtProject tree built from
-                                ' oXmlRoot. That means one ExtDatabase per Database element, and
+                                ' oNode. That means one ExtDatabase per Database element, and
                                 ' one ExtTable with UseDetailPreview "1" for each Table whose
                                 ' TblLoaded is "1". Other tables are skipped.
-                                For Each oPNode As XmlNode In oXmlRoot.ChildNodes
+                                For Each oPNode As XmlNode In oNode.ChildNodes
                                     If oPNode.Name.ToLower = "database" Then
                                         oDatabase = currentXmlDoc.CreateElement("ExtDatabase")
                                         oExtension.AppendChild(oDatabase)
@@ -115,10 +115,10 @@ Partial Public Class Converter
             Next
 
             ' When no Popup Calendar entry was renamed to JSCalendar, an enabled JSCalendar
-            ' extension is appended to oXmlRoot.
+            ' extension is appended to oNode.
             If Not bJSCalendar Then
                 oExtension = currentXmlDoc.CreateElement("Extension")
-                oXmlRoot.AppendChild(oExtension)
+                oNode.AppendChild(oExtension)
                 oExtension.SetAttribute("Name", "JSCalendar")
                 oExtension.SetAttribute("Template", "jscalendar.zip")
                 oExtension.SetAttribute("XmlFile", "jscalendar.xml")
@@ -1015,7 +1015,7 @@ Partial Public Class Converter
         If m_SourceIntVer < 24 And m_TargetIntVer >= 24 And m_TargetPrdType = 1 Then
             'Add remove xss extension
             oExtension = currentXmlDoc.CreateElement("Extension")
-            oXmlRoot.AppendChild(oExtension)
+            oNode.AppendChild(oExtension)
             Dim sName As String = "@" & If(m_TargetProduct = "ASPX", "aspnetmaker", "phpmaker") & "/removexss"
             oExtension.SetAttribute("Name", sName)
             oExtension.SetAttribute("Template", sName)

@@ -276,7 +276,7 @@ EndConvert:
         If Not ProcessProductType(oNode) Then Return False
 
         ' Convert node Attributes
-        If Not ConvertAttributes(oNode, m_NodeType) Then Return False
+        If Not ConvertAttributes(oNode, "project") Then Return False
 
         ' Remove Custom Views, Reports and Link Tables if convert from DBAPP
         If m_SourceProduct <> "DBAPP" And m_TargetProduct = "DBAPP" Then
@@ -402,18 +402,19 @@ EndConvert:
                 ' without one nothing is merged.
                 If dbNode IsNot Nothing Then
                     Dim oNodeDbId As String = ResolveLinkDbId(oDoc, oNode)
+                    Dim nNode As XmlNode = oNode
                     If Not String.IsNullOrEmpty(oNodeDbId) Then
-                        Dim nNode As XmlNode = oDoc.ImportNode(oNode, True)
+                        nNode = oDoc.ImportNode(oNode, True)
                         oDoc.DocumentElement.AppendChild(nNode)
                         CType(nNode, XmlElement).SetAttribute("DBID", oNodeDbId)
                     Else
                         oNodeDbId = CType(oNode, XmlElement).GetAttribute("DBID") ' Get existing DBID
                     End If
-                    ' Only tables inside this LinkDatabase node of the related document are
-                    ' retargeted, and only those whose LinkDBID matched the old DBID.
+                    ' Only tables inside this LinkDatabase node, the imported copy when there is
+                    ' one, are retargeted, and only those whose LinkDBID matched the old DBID.
                     If oNodeDbId <> imNodeDbId Then
                         ' Update link table DBID
-                        For Each ndChild As XmlNode In oNode.ChildNodes
+                        For Each ndChild As XmlNode In nNode.ChildNodes
                             If ndChild.Name.ToLower = "table" Then
                                 Dim linkDbId As String = CType(ndChild, XmlElement).GetAttribute("LinkDBID")
                                 If imNodeDbId = linkDbId Then
