@@ -2,7 +2,7 @@
 Public Class HostTests
     Private Shared ReadOnly Stubs As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "stubs")
 
-    Private Shared Function Script(name As String, code As String, Optional codeType As String = "Table") As String
+    Friend Shared Function Script(name As String, code As String, Optional codeType As String = "Table") As String
         Return "<CustomScript ScriptType=""Server"" ScriptCodeType=""" & codeType & """ ScriptName=""" & name & """ ScriptCtrlID="""" ScriptL1Key=""orders""><![CDATA[" & code & "]]></CustomScript>"
     End Function
 

@@ -434,7 +434,7 @@ Namespace PelleNoer
                             prop.Value = "1"
                         Else
                             Dim newProp As New AGProperty()
-                            newProp.Id = "ThemeEnableDarkMode"
+                            newProp.Id = "UseCKEditor5"
                             newProp.Type = "Boolean"
                             newProp.Value = "1"
                             properties.Add(newProp)
@@ -794,7 +794,7 @@ Namespace PelleNoer
                     ProjNode.SetAttribute("LogPath", "%kernel.logs_dir%/")
                 End If
                 If m_TargetProduct = "PHP" Then
-                    Dim pagerStyle As String = ProjNode.GetAttribute("c")
+                    Dim pagerStyle As String = ProjNode.GetAttribute("PagerStyle")
                     If pagerStyle = "1" Then
                         pagerStyle = "2"
                     Else

@@ -381,8 +381,8 @@ Partial Public Class Converter
                             End If
                             ' Collects TblPageCaption1, 2, ... until the first missing or empty
                             ' index, so a gap ends the list. For example, Details and Chart 2 give
-                            ' Details|"Chart 2": a caption with a space is quoted and its inner
-                            ' quotes doubled. TblPageCaptions is written even when it is empty.
+                            ' Details|"Chart 2": a caption with a space or a quote is quoted and
+                            ' its quotes doubled. TblPageCaptions is written even when it is empty.
                             If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And m_TargetPrdType = 1 Then 'Changes in version 9
                                 ' Convert TblPageCaption1/Tbl..2 to TblPageCaptions
                                 Dim sCaptions As String = ""
@@ -390,7 +390,7 @@ Partial Public Class Converter
                                 sFldPageCaption = CType(DatabaseChildNode, XmlElement).GetAttribute("TblPageCaption" & i)
                                 While Not String.IsNullOrEmpty(sFldPageCaption)
                                     If sCaptions <> "" Then sCaptions &= "|"
-                                    If sFldPageCaption.Contains(" ") Or sCaptions.Contains("""") Then sFldPageCaption = """" & sFldPageCaption.Replace("""", """""") & """" ' Quote
+                                    If sFldPageCaption.Contains(" ") Or sFldPageCaption.Contains("""") Then sFldPageCaption = """" & sFldPageCaption.Replace("""", """""") & """" ' Quote
                                     sCaptions &= sFldPageCaption
                                     i += 1
                                     sFldPageCaption = CType(DatabaseChildNode, XmlElement).GetAttribute("TblPageCaption" & i)

@@ -649,7 +649,7 @@ Partial Public Class Converter
                             sScriptCode = Regex.Replace(sScriptCode, "\bref\s+crEmail\b", "Email")
                             sScriptCode = Regex.Replace(sScriptCode, "\bArgs\b", "args")
                         ElseIf sScriptName = "Cell_Rendered" Then
-                            sScriptCode = sScriptCode.Replace("object CurrentValue, ref string ViewValue, Dictionary<string, string> ViewAttrs, Dictionary<string, string> CellAttrs, ref string HrefValue, Dictionary<string, string> LinkAttrs", "object CurrentValue, ref object ViewValue, Attributes ViewAttrs, Attributes CellAttrs, ref object HrefValue, Attributes LinkAttrs)")
+                            sScriptCode = sScriptCode.Replace("object CurrentValue, ref string ViewValue, Dictionary<string, string> ViewAttrs, Dictionary<string, string> CellAttrs, ref string HrefValue, Dictionary<string, string> LinkAttrs", "object CurrentValue, ref object ViewValue, Attributes ViewAttrs, Attributes CellAttrs, ref object HrefValue, Attributes LinkAttrs")
                             sScriptCode = Regex.Replace(sScriptCode, "\bItem\b", "item")
                         ElseIf sScriptName = "MenuItem_Adding" Then
                             sScriptCode = sScriptCode.Replace("ref cMenuItem Item", "MenuItem item")
@@ -778,6 +778,7 @@ Partial Public Class Converter
                                 ' new method. The v14 step in this same pass and the later blocks
                                 ' look for "Route_Action".
                                 CType(objChildNode, XmlElement).SetAttribute("ScriptName", "Route_Action")
+                                sScriptName = "Route_Action"
                             ElseIf sScriptName = "ApiController_Action" Then
                                 CType(objChildNode, XmlElement).SetAttribute("ScriptName", "Api_Action")
                             End If
@@ -1578,7 +1579,7 @@ Partial Public Class Converter
                     ElseIf sScriptName = "Page_Redirecting" Then
                         sScriptCode = sScriptCode.Replace("Page_Redirecting(string &$url)", "Page_Redirecting(?string &$url)")
                     ElseIf sScriptName = "User_LoggingIn" Then
-                        sScriptCode = sScriptCode.Replace("User_LoggingIn(string $userName, string $password)", "User_LoggingIn(string $userName, ?string $password)")
+                        sScriptCode = sScriptCode.Replace("User_LoggingIn(string $userName, string &$password)", "User_LoggingIn(string $userName, ?string &$password)")
                     ElseIf sScriptName = "User_LoginError" Then
                         sScriptCode = sScriptCode.Replace("User_LoginError(string $userName, string $password)", "User_LoginError(string $userName, ?string $password)")
                     ElseIf sScriptName = "Row_Selected" Then
@@ -1594,7 +1595,7 @@ Partial Public Class Converter
                     ElseIf sScriptName = "Row_UpdateConflict" Then
                         sScriptCode = sScriptCode.Replace("Row_UpdateConflict(array $oldRow, array &$newRow)", "Row_UpdateConflict(BaseEntity $oldRow, BaseEntity $newRow)")
                     ElseIf sScriptName = "Row_Deleting" Then
-                        sScriptCode = sScriptCode.Replace("Row_Deleting(array $row)", "Row_Deleting(BaseEntity $row)")
+                        sScriptCode = sScriptCode.Replace("Row_Deleting(array &$row)", "Row_Deleting(BaseEntity $row)")
                     ElseIf sScriptName = "Row_Deleted" Then
                         sScriptCode = sScriptCode.Replace("Row_Deleted(array $row)", "Row_Deleted(BaseEntity $row)")
                     ElseIf sScriptName = "Records_Selected" Then

@@ -1160,17 +1160,12 @@ Partial Public Class Converter
                             End If
                         End If
                         If m_TargetProduct = "PHP" And sExtName.EndsWith("symfonynotifiersms", StringComparison.InvariantCultureIgnoreCase) Then
-                            If n2Extension Is Nothing Then
-                                ' Example: "@phpmaker/symfonynotifiersms" becomes
-                                ' "@phpmaker/smsnotifier" in Name, Template and XmlFile.
-                                CType(oChildNode, XmlElement).SetAttribute("Name", Replace(CType(oChildNode, XmlElement).GetAttribute("Name"), "symfonynotifiersms", "smsnotifier"))
-                                CType(oChildNode, XmlElement).SetAttribute("Template", Replace(CType(oChildNode, XmlElement).GetAttribute("Template"), "symfonynotifiersms", "smsnotifier"))
-                                CType(oChildNode, XmlElement).SetAttribute("XmlFile", Replace(CType(oChildNode, XmlElement).GetAttribute("XmlFile"), "symfonynotifiersms", "smsnotifier"))
-                                Call SetExtProjAttr(oChildNode, "Version", "6", "String")
-                            Else
-                                n2TinyMce = oChildNode
-                                n2Extension.SetAttribute("Enabled", "1")
-                            End If
+                            ' Example: "@phpmaker/symfonynotifiersms" becomes
+                            ' "@phpmaker/smsnotifier" in Name, Template and XmlFile.
+                            CType(oChildNode, XmlElement).SetAttribute("Name", Replace(CType(oChildNode, XmlElement).GetAttribute("Name"), "symfonynotifiersms", "smsnotifier"))
+                            CType(oChildNode, XmlElement).SetAttribute("Template", Replace(CType(oChildNode, XmlElement).GetAttribute("Template"), "symfonynotifiersms", "smsnotifier"))
+                            CType(oChildNode, XmlElement).SetAttribute("XmlFile", Replace(CType(oChildNode, XmlElement).GetAttribute("XmlFile"), "symfonynotifiersms", "smsnotifier"))
+                            Call SetExtProjAttr(oChildNode, "Version", "6", "String")
                         End If
                         ' Convert old awssns properties
                         If m_TargetProduct = "ASPX" And sExtName.EndsWith("awssns", StringComparison.InvariantCultureIgnoreCase) Then
