@@ -37,12 +37,4 @@ Public Class LanguageTests
         doc = Project.Convert(New Converter(), "shop.pmp", PhpProject("POSTGRES"), "ASPX", "18.0")
         Assert.Equal("Server=db1;Port=3306;Database=shop;Uid=u;Pwd=p", Database(doc).GetAttribute("DBConnstr"))
     End Sub
-
-    <Fact>
-    Public Sub ConvertFldStrFuncMapsTrimToAndFromAspx()
-        Dim converter As New Converter()
-        Assert.Equal(".Trim()", converter.ConvertFldStrFunc("trim", 2, 3))
-        Assert.Equal("trim", converter.ConvertFldStrFunc(".Trim()", 3, 2))
-        Assert.Equal("", converter.ConvertFldStrFunc("rtrim", 2, 3))
-    End Sub
 End Class

@@ -40,14 +40,13 @@ End Class
 Public Class HostSettings
     Implements IDisposable
     Private ReadOnly key As String
+    Private ReadOnly section As String
 
     ' Takes the internal product name from the Product attribute of a converted file.
     Public Sub New(converted As XmlDocument, version As String, section As String)
         key = "Software\" & converted.DocumentElement.GetAttribute("Product") & "\" & version
         Me.section = section
     End Sub
-
-    Private ReadOnly section As String
 
     Public Sub SetValue(name As String, value As String)
         Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(key & "\" & section)
