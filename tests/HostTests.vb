@@ -60,8 +60,9 @@ Public Class HostTests
     Public Sub RoutesAreConvertedThroughV8()
         Dim xml = PhpProject("20.0.1", Script("Route_Action", "function Route_Action($app) {" & vbLf &
             "    $app->get('/orders/{id}', function ($request, $response, $args) {" & vbLf & "        return $response;" & vbLf & "    });" & vbLf & "}", "Global"))
-        Dim withoutFile = Project.Convert(New Converter(), "shop.pmp", xml, "PHP", "26.0")
+        Dim withoutFile = Project.Convert(New Converter(), "shop.pmp", xml.Replace("<Database", Script("Api_Action", "function Api_Action($app) {}", "Global") & "<Database"), "PHP", "26.0")
         Assert.StartsWith("function Route_Action(RouteCollectorProxyInterface $app): void {", ScriptCode(withoutFile, "Content"))
+        Assert.NotNull(withoutFile.SelectSingleNode("/Project/CustomScript[@ScriptName='Api_Action']"))
         Using settings As New HostSettings(withoutFile, "26", "Settings\General")
             settings.SetValue("GitPath", Stubs)
             Dim doc = Project.Convert(New Converter(), "shop.pmp", xml, "PHP", "26.0")

@@ -111,7 +111,7 @@ Partial Public Class Converter
 				' Keys not present keep the values read from the database element.
 				Dim aParam() As String = tmpConnstr.Split(";"c)
 				For Each itm As String In aParam
-					aProjConnstr = itm.Split("="c)
+					aProjConnstr = itm.Split(New Char() {"="c}, 2)
 					' Segments without "=" are skipped.
 					If aProjConnstr.GetUpperBound(0) >= 1 Then
 						tmpConnParam = aProjConnstr(0).Trim.ToLower

@@ -163,6 +163,7 @@ Partial Public Class Converter
                             End If
                             data = JsonConvert.SerializeObject(props)
                             CType(sub_child.FirstChild, XmlCDataSection).Data = data
+                            Return True
                         End If
                     Next
                 End If

@@ -23,7 +23,7 @@ Partial Public Class Converter
         Dim blnUnsupportedReport As Boolean = False
         For Each xmlTopNode As XmlNode In ProjNode.ChildNodes
             If xmlTopNode.Name.ToLower = "database" Then
-                Dim l_rsDatabaseLevel As New List(Of String)
+                Dim l_rsDatabaseLevel As New List(Of XmlNode)
                 For Each xmlNodeA As XmlNode In xmlTopNode.ChildNodes
                     If xmlNodeA.Name.ToLower = "table" Then
                         Dim l_TableNode As XmlElement = xmlNodeA
@@ -35,7 +35,7 @@ Partial Public Class Converter
                         ' Tables that are not loaded are left untouched, whatever charts they
                         ' hold.
                         If tblLoaded = "1" Then
-                            Dim l_rsBarList As New List(Of String)
+                            Dim l_rsBarList As New List(Of XmlNode)
                             For Each xmlNodeB As XmlNode In xmlNodeA.ChildNodes
                                 If xmlNodeB.Name.ToLower = "chart" Then
                                     Dim l_ChartNode As XmlElement = xmlNodeB
@@ -92,23 +92,22 @@ Partial Public Class Converter
                                         'Check for unsupported report types
                                         If blnTrimBar Then
                                             blnUnsupportedReport = True
-                                            l_rsBarList.Add(chartName)
+                                            l_rsBarList.Add(xmlNodeB)
                                         End If
                                     End If
                                 End If
                             Next
                             'delete bar records
-                            For Each item As String In l_rsBarList
+                            For Each item As XmlNode In l_rsBarList
                                 ' Charts are removed only after the loop over ChildNodes ends,
                                 ' because removing a child while For Each walks that list would
                                 ' disturb the enumeration.
-                                Dim chartNode As XmlNode = xmlNodeA.SelectSingleNode("Chart[@ChartName='" & item & "']")
-                                xmlNodeA.RemoveChild(chartNode)
+                                xmlNodeA.RemoveChild(item)
                             Next
                             If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 12 And m_TargetIntVer >= 12 Then
                                 'delete report settings for unsupported report types
                                 If RemoveUnsupportedReports = "1" And blnUnsupportedReport = True Then
-                                    l_rsDatabaseLevel.Add(tblname)
+                                    l_rsDatabaseLevel.Add(xmlNodeA)
                                 End If
                             End If
                         End If
@@ -117,9 +116,8 @@ Partial Public Class Converter
                 Next
                 ' Tables are likewise collected first and removed only after the walk over this
                 ' database's ChildNodes has finished.
-                For Each item As String In l_rsDatabaseLevel
-                    Dim tableNode As XmlNode = xmlTopNode.SelectSingleNode("Table[@TblName='" & item & "']")
-                    xmlTopNode.RemoveChild(tableNode)
+                For Each item As XmlNode In l_rsDatabaseLevel
+                    xmlTopNode.RemoveChild(item)
                 Next
             End If
         Next

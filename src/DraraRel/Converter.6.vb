@@ -237,10 +237,9 @@ Partial Public Class Converter
                                         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetPrdType = PrdType.ASPNET Or m_TargetPrdType = PrdType.PHP) Then
                                             ' When GoogleMaps template is used in viewTemplate reset the apikey to blank
                                             Try
-                                                ' Each view template block parses sFldViewTemplate
-                                                ' as read above, not the attribute a previous block
-                                                ' wrote. Whichever of these blocks writes last
-                                                ' decides the stored value.
+                                                ' This block parses sFldViewTemplate as read above;
+                                                ' the version 14 block below parses the attribute,
+                                                ' so it keeps what this block wrote.
                                                 viewTemplate = Newtonsoft.Json.Linq.JObject.Parse(sFldViewTemplate)
                                                 ' A template without "id" or "apikey" throws here,
                                                 ' and the empty Catch leaves it unchanged.
@@ -255,7 +254,7 @@ Partial Public Class Converter
                                         End If
                                         If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 14 And m_TargetIntVer >= 14 And m_TargetPrdType = PrdType.ASPNET Then ' Convert old template ID 
                                             Try
-                                                viewTemplate = Newtonsoft.Json.Linq.JObject.Parse(sFldViewTemplate)
+                                                viewTemplate = Newtonsoft.Json.Linq.JObject.Parse(CType(child2, XmlElement).GetAttribute("FldViewTemplate"))
                                                 sFldTemplateID = viewTemplate.Item("id").ToString
                                                 If Not String.IsNullOrEmpty(sFldTemplateID) AndAlso Not sFldTemplateID.Equals("Custom", StringComparison.OrdinalIgnoreCase) Then
                                                     ' For example, id "GoogleMaps" becomes

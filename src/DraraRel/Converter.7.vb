@@ -123,7 +123,7 @@ Namespace PelleNoer
             End If
 
             ' Project settings Option
-            If (m_TargetIntVer >= 3 And m_TargetProduct = "DBAPP") Then
+            If (m_SourceIntVer < 3 And m_TargetIntVer >= 3 And m_TargetProduct = "DBAPP") Then
                 ProjNode.SetAttribute("AutoBrowseURL", "")
                 ProjNode.SetAttribute("UploadPath", Me.GetProjectProperty(ProjNode, "ServerFileFolder"))
                 RemoveProjectProperty(ProjNode, "ServerFileFolder")
@@ -187,7 +187,7 @@ Namespace PelleNoer
                         End If
                     End If
                     ' ASPX/ASPXTHEME
-                    If m_TargetIntVer >= 10 And (m_TargetProduct = "ASPX" Or m_TargetProduct = "ASRX") Then
+                    If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 10 And m_TargetIntVer >= 10 And (m_TargetProduct = "ASPX" Or m_TargetProduct = "ASRX") Then
                         prop = properties.Find(Function(p As AGProperty) p.Id = "TargetFramework")
                         If Not prop Is Nothing Then
                             ' With no Access or Oracle database, the project moves to .NET Core.
@@ -219,7 +219,7 @@ Namespace PelleNoer
                     End If
 
                     ' Process properties for upgrade 11
-                    If (m_TargetIntVer >= 11 And (m_TargetProduct = "ASPX" Or m_TargetProduct = "ASRX")) Then
+                    If (m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 11 And m_TargetIntVer >= 11 And (m_TargetProduct = "ASPX" Or m_TargetProduct = "ASRX")) Then
                         prop = properties.Find(Function(p As AGProperty) p.Id = "TargetFramework")
                         If Not prop Is Nothing Then
                             prop.Value = "netcoreapp2.1"

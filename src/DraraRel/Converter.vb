@@ -49,7 +49,7 @@ Partial Public Class Converter
         End If
 
         oNodes = oDoc.SelectNodes("/Project/Menu[" & strFilter & "]")
-        For Each oNode In oNodes
+        For Each oNode In oNodes.Cast(Of XmlNode).ToList()
             oNode.ParentNode.RemoveChild(oNode)
         Next
     End Sub

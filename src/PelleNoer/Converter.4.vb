@@ -526,7 +526,7 @@ Partial Public Class Converter
             End If
         End If
 
-        If m_TargetIntVer >= 10 And m_TargetPrdType = 2 Then
+        If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 10 And m_TargetIntVer >= 10 And m_TargetPrdType = 2 Then
             strAttr = GetProjectProperty(ProjNode, "ThemeDashboardBackColor")
             If Not String.IsNullOrEmpty(strAttr) Then
                 SetProjectProperty(ProjNode, "ThemeDashboardBackColor", "#ECF0F5")
@@ -547,7 +547,7 @@ Partial Public Class Converter
             ' Equals the pixel count divided by 16: 16 gives 1, 20 gives 1.25, and anything below
             ' 12 or not an integer gives 0.75. A value like "12.5" left by the px strip fails
             ' TryParse and becomes 0.75.
-            strAttr = Convert.ToString((iNumVal * 2 / 4) * 0.125)
+            strAttr = Convert.ToString((iNumVal * 2 / 4) * 0.125, System.Globalization.CultureInfo.InvariantCulture)
 
             ProjNode.SetAttribute("BodySize", strAttr)
 

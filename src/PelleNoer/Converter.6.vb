@@ -42,9 +42,19 @@ Partial Public Class Converter
             ' same branch. Any other product, and Nothing or empty input, returns the script
             ' unchanged.
             If sProduct = "ASPX" Then
-                ' This must run before the generic EW_ rule on the next line. That rule would
-                ' otherwise turn this name into Config.Basic_search_ignorePattern.
+                ' These must run before the generic EW_ rule below. That rule would otherwise
+                ' turn such names into Config members like Config.Basic_search_ignorePattern.
                 Output = Regex.Replace(Output, "\bEW_BASIC_SEARCH_IGNORE_PATTERN\b", "Config.BasicSearchIgnorePattern") ' Replace special settings
+                Output = Regex.Replace(Output, "\bEW_P_CS_PRECEDES\b", "CurrencySymbolPrecedesPositive") ' Replace EW_P_CS_PRECEDES
+                Output = Regex.Replace(Output, "\bEW_P_SEP_BY_SPACE\b", "CurrencySymbolSpacePositive") ' Replace EW_P_SEP_BY_SPACE
+                Output = Regex.Replace(Output, "\bEW_N_CS_PRECEDES\b", "CurrencySymbolPrecedesNegative") ' Replace EW_N_CS_PRECEDES
+                Output = Regex.Replace(Output, "\bEW_N_SEP_BY_SPACE\b", "CurrencySymbolSpaceNegative") ' Replace EW_N_SEP_BY_SPACE
+                Output = Regex.Replace(Output, "\bEW_P_SIGN_POSN\b", "PositiveSignPosition") ' Replace EW_P_SIGN_POSN
+                Output = Regex.Replace(Output, "\bEW_N_SIGN_POSN\b", "NegativeSignPosition") ' Replace EW_N_SIGN_POSN
+                Output = Regex.Replace(Output, "\bEW_DATE_SEPARATOR\b", "DateSeparator") ' Replace EW_DATE_SEPARATOR
+                Output = Regex.Replace(Output, "\bEW_TIME_SEPARATOR\b", "TimeSeparator") ' Replace EW_TIME_SEPARATOR
+                Output = Regex.Replace(Output, "\bEW_DATE_FORMAT\b", "DateFormat") ' Replace EW_DATE_FORMAT
+                Output = Regex.Replace(Output, "\bEW_DATE_FORMAT_ID\b", "DateFormatId") ' Replace EW_DATE_FORMAT_ID
                 Output = Regex.Replace(Output, "\bEW_(\w+)_(\w+)\b", cfgEvaluator) ' Replace config settings
                 Output = Regex.Replace(Output, "\bew_Env\b", "Environment") ' Replace Environment
                 Output = Regex.Replace(Output, "\bew_GetConn\b", "GetConnection") ' Replace GetConnection
@@ -56,9 +66,9 @@ Partial Public Class Converter
                 Output = Regex.Replace(Output, "\bew_StrToFloat\b", "ConvertToFloatString") ' Replace ConvertToFloatString
                 Output = Regex.Replace(Output, "\bew_VarPrint\b", "VarDump") ' Replace VarDump
                 Output = Regex.Replace(Output, "\bew_CurrentUserIP\b", "CurrentUserIpAddress") ' Replace CurrentUserIpAddress
+                Output = Regex.Replace(Output, "\bforeach\s+\(OrderedDictionary\b", "foreach (var") ' Replace foreach
                 ' The optional group drops a preceding ref keyword together with the type name.
                 Output = Regex.Replace(Output, "\b(ref\s+)?OrderedDictionary\b", "Dictionary<string, object>") ' Replace OrderedDictionary
-                Output = Regex.Replace(Output, "\bforeach\s+\(OrderedDictionary\b", "foreach (var") ' Replace foreach
                 Output = Regex.Replace(Output, "\bnew\s+OrderedDictionary\b", "new Dictionary<string, object>") ' Replace OrderedDictionary
                 Output = Regex.Replace(Output, "\bCustomMsg\b", "CustomMessage") ' Replace CustomMsg
                 Output = Regex.Replace(Output, ".TableCaption\b", ".Caption") ' Replace TableCaption
@@ -79,16 +89,6 @@ Partial Public Class Converter
                 Output = Regex.Replace(Output, "\bgsDebugMsg\b", "DebugMessage") ' Replace gsDebugMsg
                 Output = Regex.Replace(Output, "\bgsToken\b", "CurrentToken") ' Replace gsToken
                 Output = Regex.Replace(Output, "\bgTmpImages\b", "TempImages") ' Replace gTmpImages
-                Output = Regex.Replace(Output, "\bEW_P_CS_PRECEDES\b", "CurrencySymbolPrecedesPositive") ' Replace EW_P_CS_PRECEDES
-                Output = Regex.Replace(Output, "\bEW_P_SEP_BY_SPACE\b", "CurrencySymbolSpacePositive") ' Replace EW_P_SEP_BY_SPACE
-                Output = Regex.Replace(Output, "\bEW_N_CS_PRECEDES\b", "CurrencySymbolPrecedesNegative") ' Replace EW_N_CS_PRECEDES
-                Output = Regex.Replace(Output, "\bEW_N_SEP_BY_SPACE\b", "CurrencySymbolSpaceNegative") ' Replace EW_N_SEP_BY_SPACE
-                Output = Regex.Replace(Output, "\bEW_P_SIGN_POSN\b", "PositiveSignPosition") ' Replace EW_P_SIGN_POSN
-                Output = Regex.Replace(Output, "\bEW_N_SIGN_POSN\b", "NegativeSignPosition") ' Replace EW_N_SIGN_POSN
-                Output = Regex.Replace(Output, "\bEW_DATE_SEPARATOR\b", "DateSeparator") ' Replace EW_DATE_SEPARATOR
-                Output = Regex.Replace(Output, "\bEW_TIME_SEPARATOR\b", "TimeSeparator") ' Replace EW_TIME_SEPARATOR
-                Output = Regex.Replace(Output, "\bEW_DATE_FORMAT\b", "DateFormat") ' Replace EW_DATE_FORMAT
-                Output = Regex.Replace(Output, "\bEW_DATE_FORMAT_ID\b", "DateFormatId") ' Replace EW_DATE_FORMAT_ID
                 Output = Regex.Replace(Output, "\bLoadTxt\b", "LoadText") ' Replace LoadTxt
                 Output = Regex.Replace(Output, "\bcListOption\b", "ListOption") ' Replace ListOption
                 ' Replace Post/Get
@@ -108,8 +108,8 @@ Partial Public Class Converter
                 Output = Regex.Replace(Output, "\bewr_StrToFloat\b", "ConvertToFloatString") ' Replace ConvertToFloatString
                 Output = Regex.Replace(Output, "\bewr_VarPrint\b", "VarDump") ' Replace VarDump
                 Output = Regex.Replace(Output, "\bewr_CurrentUserIP\b", "CurrentUserIpAddress") ' Replace CurrentUserIpAddress
-                Output = Regex.Replace(Output, "\b(ref\s+)?OrderedDictionary\b", "Dictionary<string, object>") ' Replace OrderedDictionary
                 Output = Regex.Replace(Output, "\bforeach\s+\(OrderedDictionary\b", "foreach (var") ' Replace foreach
+                Output = Regex.Replace(Output, "\b(ref\s+)?OrderedDictionary\b", "Dictionary<string, object>") ' Replace OrderedDictionary
                 Output = Regex.Replace(Output, "\bnew\s+OrderedDictionary\b", "new Dictionary<string, object>") ' Replace OrderedDictionary
                 Output = Regex.Replace(Output, ".TableCaption\b", ".Caption") ' Replace TableCaption
                 Output = Regex.Replace(Output, ".FldName\b", ".Name") ' Replace FldName

@@ -1543,8 +1543,8 @@ Partial Public Class Converter
             Dim docNode As XmlNode = Nothing ' The docnode receives the new tables
             For Each objChildNode As XmlNode In ProjNode.ChildNodes
                 ' The first "database" child becomes the parent of the new controller tables. It
-                ' is found inside this same loop, so a Route_Action script that comes before it is
-                ' not moved.
+                ' is found inside this same loop, so a Route_Action or Api_Action script that
+                ' comes before it is not moved.
                 If docNode Is Nothing Then
                     If objChildNode.Name.ToLower() = "database" Then
                         docNode = objChildNode
@@ -1677,10 +1677,9 @@ Partial Public Class Converter
                         End If
                         objChildNode.ChildNodes(0).InnerText = sScriptCode
                     End If
-                    ' Same move for Api_Action, into ApiActionController.php. This branch needs
-                    ' docNode already set, so a Database element must come before any Api_Action
-                    ' script in ProjNode.
-                    If sScriptName = "Api_Action" Then
+                    ' Same move for Api_Action, into ApiActionController.php. As above, a script
+                    ' that comes before the Database element is not moved.
+                    If sScriptName = "Api_Action" And docNode IsNot Nothing Then
                         Dim routeNode As XmlElement = ProjNode.OwnerDocument.CreateElement("Table")
                         routeNode.SetAttribute("TblName", "ApiActionController.php")
                         routeNode.SetAttribute("TblType", "REPORT")
@@ -1712,6 +1711,7 @@ Partial Public Class Converter
                 ' not disturbed.
                 ProjNode.RemoveChild(objChildNode)
             Next
+            engine.Dispose()
         End If
     End Sub
 

@@ -343,8 +343,8 @@ Partial Public Class Converter
                         End If
 
                         If m_UpgradeRequired And m_AllowUpgrade And _
-                            (m_SourceIntVer < 7 And m_TargetIntVer >= 7 And m_TargetProduct = "ASPX") Or _
-                            (m_SourceIntVer < 8 And m_TargetIntVer >= 8 And m_TargetProduct = "PHP") Then
+                            ((m_SourceIntVer < 7 And m_TargetIntVer >= 7 And m_TargetProduct = "ASPX") Or _
+                            (m_SourceIntVer < 8 And m_TargetIntVer >= 8 And m_TargetProduct = "PHP")) Then
                             ' Flash Uploads > Swf uploads
                             For Each fieldNode As XmlNode In tableNode.ChildNodes
                                 If fieldNode.Name.ToLower() = "field" Then

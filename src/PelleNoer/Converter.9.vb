@@ -172,9 +172,9 @@ Partial Public Class Converter
                             And sScriptName = "CustomTemplate" _
                             And sCtrlID = "dashboard" Then
 
-                            ' This expects the script element's first child to hold the template
-                            ' body.
-                            Dim sScriptBody As String = aTableNode.ChildNodes(0).InnerText
+                            ' The script element's first child holds the template body. An empty
+                            ' element has none and is left as it is.
+                            Dim sScriptBody As String = aTableNode.ChildNodes(0)?.InnerText
                             If Not String.IsNullOrEmpty(sScriptBody) Then
                                 'replace {{{chartX}}} in text item custom template with corresponding {{{itemX}}}
                                 sScriptBody = Regex.Replace(sScriptBody, "\{{3}chart(\d+)\}{3}", "{{{item$1}}}", RegexOptions.IgnoreCase)

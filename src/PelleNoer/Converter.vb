@@ -387,6 +387,7 @@ EndConvert:
     ' Merge related project
     Private Sub MergeRelatedProject(ByVal oDoc As XmlDocument, ByVal oRelatedDoc As XmlDocument)
         Dim dbNode As XmlNode = Nothing
+        Dim linkDbIds As New Dictionary(Of String, String) ' Related DBID to the DBID it has in the main project
         For Each ndChild As XmlNode In oDoc.DocumentElement.ChildNodes
             If ndChild.Name.ToLower = "database" Then
                 dbNode = ndChild
@@ -410,9 +411,10 @@ EndConvert:
                     Else
                         oNodeDbId = CType(oNode, XmlElement).GetAttribute("DBID") ' Get existing DBID
                     End If
-                    ' Only tables inside this LinkDatabase node, the imported copy when there is
-                    ' one, are retargeted, and only those whose LinkDBID matched the old DBID.
+                    ' Tables inside this LinkDatabase node, the imported copy when there is one,
+                    ' are retargeted here when their LinkDBID matched the old DBID.
                     If oNodeDbId <> imNodeDbId Then
+                        linkDbIds(imNodeDbId) = oNodeDbId
                         ' Update link table DBID
                         For Each ndChild As XmlNode In nNode.ChildNodes
                             If ndChild.Name.ToLower = "table" Then
@@ -425,6 +427,11 @@ EndConvert:
                     End If
                 End If
             End If
+        Next
+        ' Link tables under the Database element are imported below, so they are retargeted first.
+        For Each ndChild As XmlNode In oRelatedDoc.SelectNodes("/Project/Database/Table[@LinkDBID]")
+            Dim linkDbId As String = CType(ndChild, XmlElement).GetAttribute("LinkDBID")
+            If linkDbIds.ContainsKey(linkDbId) Then CType(ndChild, XmlElement).SetAttribute("LinkDBID", linkDbIds(linkDbId))
         Next
         For Each oNode As XmlNode In oRelatedDoc.DocumentElement.ChildNodes
             If oNode.Name.ToLower = "database" Then
