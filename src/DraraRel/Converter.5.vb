@@ -27,7 +27,6 @@ Partial Public Class Converter
                 For Each xmlNodeA As XmlNode In xmlTopNode.ChildNodes
                     If xmlNodeA.Name.ToLower = "table" Then
                         Dim l_TableNode As XmlElement = xmlNodeA
-                        Dim tblname As String = l_TableNode.GetAttribute("TblName")
                         Dim tblLoaded As String = l_TableNode.GetAttribute("TblLoaded")
                         ' Reset for each table, so only this table's own charts decide whether its
                         ' report settings are dropped.
@@ -53,7 +52,6 @@ Partial Public Class Converter
                                         'Add new parms to chart records
                                         l_ChartNode.SetAttribute("ChartColorPalette", "")
                                         l_ChartNode.SetAttribute("ChartAlpha", "0")
-                                        Dim chartName As String = l_ChartNode.GetAttribute("ChartName")
                                         Dim chartType As String = l_ChartNode.GetAttribute("ChartType")
                                         'convert 3d bar charts to 2d if needed
                                         If Convert3dCharts = "1" Then
