@@ -10,20 +10,17 @@ Imports Microsoft.ClearScript.V8
 
 Namespace PelleNoer
 Partial Public Class Converter
-#Region "Class level declarations"
-
-#End Region
 #Region "Version-specific changes"
     ''' <summary>
     ''' Walks the Database, Table and Chart elements under ProjNode and applies the version 9 and
     ''' version 12 chart upgrades in place.
     ''' </summary>
     Private Sub ProcessChartSettings(ByRef ProjNode As Xml.XmlElement)
-        Dim blnTrimBar As Boolean = False
+        Dim blnDeleteChart As Boolean = False
         Dim blnUnsupportedReport As Boolean = False
         For Each xmlTopNode As XmlNode In ProjNode.ChildNodes
             If xmlTopNode.Name.ToLower = "database" Then
-                Dim l_rsDatabaseLevel As New List(Of XmlNode)
+                Dim l_TablesToDelete As New List(Of XmlNode)
                 For Each xmlNodeA As XmlNode In xmlTopNode.ChildNodes
                     If xmlNodeA.Name.ToLower = "table" Then
                         Dim l_TableNode As XmlElement = xmlNodeA
@@ -34,7 +31,7 @@ Partial Public Class Converter
                         ' Tables that are not loaded are left untouched, whatever charts they
                         ' hold.
                         If tblLoaded = "1" Then
-                            Dim l_rsBarList As New List(Of XmlNode)
+                            Dim l_ChartsToDelete As New List(Of XmlNode)
                             For Each xmlNodeB As XmlNode In xmlNodeA.ChildNodes
                                 If xmlNodeB.Name.ToLower = "chart" Then
                                     Dim l_ChartNode As XmlElement = xmlNodeB
@@ -82,21 +79,21 @@ Partial Public Class Converter
                                             chartType <> "4111" AndAlso
                                             chartType <> "4141" AndAlso
                                             chartType.Substring(1, 1) <> "1" Then
-                                            blnTrimBar = False
+                                            blnDeleteChart = False
                                         Else
                                             'set flag for deletion
-                                            blnTrimBar = True
+                                            blnDeleteChart = True
                                         End If
                                         'Check for unsupported report types
-                                        If blnTrimBar Then
+                                        If blnDeleteChart Then
                                             blnUnsupportedReport = True
-                                            l_rsBarList.Add(xmlNodeB)
+                                            l_ChartsToDelete.Add(xmlNodeB)
                                         End If
                                     End If
                                 End If
                             Next
-                            'delete bar records
-                            For Each item As XmlNode In l_rsBarList
+                            'delete chart records
+                            For Each item As XmlNode In l_ChartsToDelete
                                 ' Charts are removed only after the loop over ChildNodes ends,
                                 ' because removing a child while For Each walks that list would
                                 ' disturb the enumeration.
@@ -105,7 +102,7 @@ Partial Public Class Converter
                             If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 12 And m_TargetIntVer >= 12 Then
                                 'delete report settings for unsupported report types
                                 If RemoveUnsupportedReports = "1" And blnUnsupportedReport = True Then
-                                    l_rsDatabaseLevel.Add(xmlNodeA)
+                                    l_TablesToDelete.Add(xmlNodeA)
                                 End If
                             End If
                         End If
@@ -114,7 +111,7 @@ Partial Public Class Converter
                 Next
                 ' Tables are likewise collected first and removed only after the walk over this
                 ' database's ChildNodes has finished.
-                For Each item As XmlNode In l_rsDatabaseLevel
+                For Each item As XmlNode In l_TablesToDelete
                     xmlTopNode.RemoveChild(item)
                 Next
             End If

@@ -131,8 +131,6 @@ Partial Public Class Converter
 		Try
 			Dim strCodeBaseFile As String = ""
 			Dim ScriptCodes As String = ""
-			strCodeBaseFile = ""
-			ScriptCodes = ""
 
             ' Get registry path of code base file
             If Not bCodeBaseLoaded Then
@@ -148,15 +146,14 @@ Partial Public Class Converter
 
 			' Search for ASP codes
 			Dim oNode As XmlNode
-			Dim sAttName1 As String
+			Dim sNodeName As String
 			Dim ScriptTypeAttValue As String
 			Dim ScriptCodeTypeAttValue As String
 			Dim ScriptNameAttValue As String
-			Dim ScriptCodesAttValue As String
 			Dim sLanguage As String
 			For Each oNode In oCodeBase.DocumentElement.ChildNodes
-				sAttName1 = oNode.Name.ToLower
-				If sAttName1 = "code" Then
+				sNodeName = oNode.Name.ToLower
+				If sNodeName = "code" Then
 					ScriptTypeAttValue = CType(oNode, XmlElement).GetAttribute("ScriptType")
 					ScriptCodeTypeAttValue = CType(oNode, XmlElement).GetAttribute("CodeType")
 					ScriptNameAttValue = CType(oNode, XmlElement).GetAttribute("Name")
@@ -168,8 +165,7 @@ Partial Public Class Converter
 						(m_TargetLangType <> 3 Or (m_TargetLangType = 3 And sLanguage = "C#")) Then
                         ' The first matching element wins, and only its first child's text is
                         ' used. An element with no children throws, giving "".
-                        ScriptCodesAttValue = oNode.ChildNodes(0).InnerText
-						ScriptCodes = ScriptCodesAttValue ' Get codes in base
+                        ScriptCodes = oNode.ChildNodes(0).InnerText ' Get codes in base
 						Exit For
 					End If
 				End If
@@ -435,7 +431,6 @@ Partial Public Class Converter
 
     ' Helper function to set property value
     Private Sub SetConnStrValue(ByRef builder As DbConnectionStringBuilder, ByVal key As String, ByVal val As String)
-        Dim value As Object = String.Empty
         Try
             ' Add replaces an existing value for the key. Any error is ignored and the builder is
             ' left as it was.

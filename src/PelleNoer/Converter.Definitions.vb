@@ -56,11 +56,10 @@ Partial Public Class Converter
     End Function
 
     Private Function PascalCase(ByVal value As String) As String
-        Dim name As String = ""
         Dim parts = value.Split(New Char() {"-"c}, StringSplitOptions.RemoveEmptyEntries)
         ' The separator is empty, so the parts are joined directly, e.g. "hANT" gives "Hant".
         ' Empty entries are dropped before Substring runs, so an empty input returns "".
-        Return String.Join(name, parts.Select(Function(v) v.Substring(0, 1).ToUpperInvariant() + v.Substring(1).ToLowerInvariant()).ToList())
+        Return String.Join(String.Empty, parts.Select(Function(v) v.Substring(0, 1).ToUpperInvariant() + v.Substring(1).ToLowerInvariant()).ToList())
     End Function
 
     ' Add extproject attribute

@@ -35,7 +35,6 @@ Partial Public Class Converter
         Dim sRegisterReturnPage As String
         Dim sFldSort As String
         Dim nFldDateTimeFormat As String
-        Dim sFieldList() As String
         Dim sFldValidate As String
         Dim sFldEditTemplate As String
         Dim sFldViewTemplate As String
@@ -46,7 +45,6 @@ Partial Public Class Converter
         Dim editTemplate As Newtonsoft.Json.Linq.JObject
         Dim webContentFolder As String
         Dim jsonLink As String
-        Dim jsonExpectedScript As String
         Dim jsonSettingsXmlDoc As XmlDocument
         Dim jsonSettingsXmlListNodes As XmlNodeList
         Dim jsonSettingsXmlNode As XmlNode
@@ -180,7 +178,6 @@ Partial Public Class Converter
                                     'convert datetime format
                                     If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 9 And (m_TargetPrdType = PrdType.ASPNET Or m_TargetPrdType = PrdType.PHP) Then
                                         nFldDateTimeFormat = CType(child2, XmlElement).GetAttribute("FldDtFormat")
-                                        sFieldList = {"9", "10", "11", "15", "16", "17"}
                                         ' migrate date format
                                         If nFldDateTimeFormat = nPrevAspDatefmt Then   'date format
                                             CType(child2, XmlElement).SetAttribute("FldDtFormat", "0")
@@ -342,7 +339,6 @@ Partial Public Class Converter
                                                     ' Retrieve the 'ExtensionsFolder' from the 'Extensions' key.
                                                     webContentFolder = LoadRegValue("HKCU", "Software\" & p_prodname & "\" & p_ver & "\Extensions", "ExtensionsFolder")
                                                     jsonLink = Path.Combine(webContentFolder, templateName, templateName & ".xml")
-                                                    jsonExpectedScript = ""
                                                     ' When the settings file is missing, the defaults
                                                     ' are skipped, but the id, name and project lists
                                                     ' are still converted.

@@ -22,7 +22,6 @@ Partial Public Class Converter
 		' MySQL/Postgres branches.
 		Dim tmpConnstr As String = ""
 		Dim tmpDBType As String = ""
-		Dim tmpDBMSName As String = ""
 		Dim tmpDBConnectionMethod As String = ""
 		Dim tmpDBHost As String = ""
 		Dim tmpDBName As String = ""
@@ -38,7 +37,6 @@ Partial Public Class Converter
 			tmpS = oChild.Name.ToLower
 			If tmpS = "database" Then
 				tmpDBType = CType(oChild, XmlElement).GetAttribute("DBType")?.ToLower
-				tmpDBMSName = CType(oChild, XmlElement).GetAttribute("DBDBMSName")?.ToLower
 				tmpConnstr = CType(oChild, XmlElement).GetAttribute("DBConnstr")
 				tmpDBName = CType(oChild, XmlElement).GetAttribute("DBName")
 				tmpDBConnectionMethod = CType(oChild, XmlElement).GetAttribute("DBConnectionMethod")
@@ -73,11 +71,11 @@ Partial Public Class Converter
 		If m_TargetLangType = 2 Then
 
 			'adjust JWT authentication settings
-			For Each ap1 As XmlNode In oNode.ChildNodes
-				If ap1.Name.ToLower = "properties" Then
+			For Each propsNode As XmlNode In oNode.ChildNodes
+				If propsNode.Name.ToLower = "properties" Then
 					' The first child of each properties element must be a CDATA section holding a
 					' JSON array of AGProperty. Any other node makes the cast throw.
-					Dim tmpJSON = CType(ap1.FirstChild, XmlCDataSection).Data
+					Dim tmpJSON = CType(propsNode.FirstChild, XmlCDataSection).Data
 					Dim ScriptProps As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(tmpJSON)
 					Dim ScriptAlgo As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAlgorithm")
 					' Properties that are absent are left absent rather than added.
@@ -85,7 +83,7 @@ Partial Public Class Converter
 					Dim ScriptHeader As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAuthHeader")
 					If ScriptHeader IsNot Nothing Then ScriptHeader.Value = "X-Authorization"
 					tmpJSON = JsonConvert.SerializeObject(ScriptProps)
-					CType(ap1.FirstChild, XmlCDataSection).Data = tmpJSON
+					CType(propsNode.FirstChild, XmlCDataSection).Data = tmpJSON
 				End If
 			Next
 
@@ -195,16 +193,16 @@ Partial Public Class Converter
 			End If
 
 			'adjust JWT authentication settings
-			For Each ap1 As XmlNode In oNode.ChildNodes
-				If ap1.Name.ToLower = "properties" Then
-					Dim tmpJSON = CType(ap1.FirstChild, XmlCDataSection).Data
+			For Each propsNode As XmlNode In oNode.ChildNodes
+				If propsNode.Name.ToLower = "properties" Then
+					Dim tmpJSON = CType(propsNode.FirstChild, XmlCDataSection).Data
 					Dim ScriptProps As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(tmpJSON)
 					Dim ScriptAlgo As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAlgorithm")
 					If ScriptAlgo IsNot Nothing Then ScriptAlgo.Value = "HmacSha256"
 					Dim ScriptHeader As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAuthHeader")
 					If ScriptHeader IsNot Nothing Then ScriptHeader.Value = "Authorization"
 					tmpJSON = JsonConvert.SerializeObject(ScriptProps)
-					CType(ap1.FirstChild, XmlCDataSection).Data = tmpJSON
+					CType(propsNode.FirstChild, XmlCDataSection).Data = tmpJSON
 				End If
 			Next
 
@@ -307,8 +305,6 @@ Partial Public Class Converter
 				' GetAttribute returns "" for a missing attribute, so a nameless extension matches
 				' none of the cases below.
 				Dim tmpName As String = CType(oChild, XmlElement).GetAttribute("Name")?.ToLower
-				Dim tmpTemplate As String = CType(oChild, XmlElement).GetAttribute("Template")?.ToLower
-				Dim tmpXMLFile As String = CType(oChild, XmlElement).GetAttribute("XmlFile")?.ToLower
 				' Any of the three captcha names maps to the single captcha extension of the
 				' target type.
 				If tmpName = "aspcaptcha" Or tmpName = "aspnetcaptcha" Or tmpName = "captcha" Then

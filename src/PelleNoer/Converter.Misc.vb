@@ -85,8 +85,8 @@ Namespace PelleNoer
                     ProjNode.SetAttribute("UseADOdb", "0")
                 End If
             End If
-            Dim bUpgrade8not As Boolean = (m_SourceIntVer < 8 And m_TargetIntVer >= 8 And m_TargetProduct = "ASPX")
-            If bUpgrade8not Then
+            Dim bUpgrade8Aspx As Boolean = (m_SourceIntVer < 8 And m_TargetIntVer >= 8 And m_TargetProduct = "ASPX")
+            If bUpgrade8Aspx Then
                 Dim startPage As String = ProjNode.GetAttribute("StartPage")
                 If Not String.IsNullOrEmpty(startPage) Then
                     If startPage.EndsWith(".vbhtml") Or startPage.EndsWith(".cshtml") Then
@@ -130,15 +130,15 @@ Namespace PelleNoer
             End If
 
             ' Password settings of the security table
-            Dim genPassword As String = "0"
             Dim checkPasswordStrength As String = "0"
+            Dim genPassword As String = "0"
             Dim secTbl As String = ProjNode.GetAttribute("SecTbl")
             Dim secPasswdFld As String = ProjNode.GetAttribute("SecPasswdFld")
             Dim bUpgrade10 As Boolean = (m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 9 And m_TargetIntVer >= 10 And m_TargetPrdType = 1)
             If bUpgrade10 Then
-                genPassword = ProjNode.GetAttribute("CheckPasswordStrength")
+                checkPasswordStrength = ProjNode.GetAttribute("CheckPasswordStrength")
                 ProjNode.RemoveAttribute("CheckPasswordStrength")
-                checkPasswordStrength = ProjNode.GetAttribute("GeneratePassword")
+                genPassword = ProjNode.GetAttribute("GeneratePassword")
                 ProjNode.RemoveAttribute("GeneratePassword")
             End If
             ' Counts Access and Oracle databases among the direct database and linkdatabase
@@ -168,12 +168,12 @@ Namespace PelleNoer
                         ' is below 9.
                         prop = properties.Find(Function(p As AGProperty) p.Id = "CheckPasswordStrength")
                         If Not prop Is Nothing Then
-                            genPassword = Convert.ToString(prop.Value)
+                            checkPasswordStrength = Convert.ToString(prop.Value)
                             properties.Remove(prop)
                         End If
                         prop = properties.Find(Function(p As AGProperty) p.Id = "GeneratePassword")
                         If Not prop Is Nothing Then
-                            checkPasswordStrength = Convert.ToString(prop.Value)
+                            genPassword = Convert.ToString(prop.Value)
                             properties.Remove(prop)
                         End If
 
@@ -621,17 +621,17 @@ Namespace PelleNoer
             ' This must stay after the properties loop, because that loop can overwrite both
             ' flags. Only "database" children are scanned here, not "linkdatabase", and the table
             ' is matched on TblName = SecTbl, case-insensitively.
-            If genPassword = "1" Or checkPasswordStrength = "1" Then
+            If checkPasswordStrength = "1" Or genPassword = "1" Then
                 For Each subNode As XmlNode In ProjNode.ChildNodes
                     If (subNode.Name.ToLower = "database") Then
                         For Each subNode1 As XmlNode In subNode.ChildNodes
                             If (subNode1.Name.ToLower = "table") AndAlso (CType(subNode1, XmlElement).GetAttribute("TblName") = secTbl) Then
                                 For Each subNode2 As XmlNode In subNode1.ChildNodes
                                     If (subNode2.Name.ToLower = "field") AndAlso (CType(subNode2, XmlElement).GetAttribute("FldName") = secPasswdFld) Then
-                                        If genPassword = "1" Then
+                                        If checkPasswordStrength = "1" Then
                                             CType(subNode2, XmlElement).SetAttribute("FldCheckPasswordStrength", "1")
                                         End If
-                                        If checkPasswordStrength = "1" Then
+                                        If genPassword = "1" Then
                                             CType(subNode2, XmlElement).SetAttribute("FldGeneratePassword", "1")
                                         End If
                                     End If

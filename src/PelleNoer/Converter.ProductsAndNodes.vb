@@ -314,7 +314,7 @@ Partial Public Class Converter
     ''' array order. A later spec for the same attribute sees the value left by an earlier one.
     ''' Always returns True.
     ''' </summary>
-    Private Function ConvertAttributes(ByRef oNode As XmlElement, ByVal m_NodeType As String) As Boolean
+    Private Function ConvertAttributes(ByRef oNode As XmlElement, ByVal sNodeType As String) As Boolean
         Dim strOrg As String
         Dim strNew As String
         Dim strAttrib As String
@@ -325,7 +325,7 @@ Partial Public Class Converter
         'Scope check with target product
         For intIdx As Integer = 1 To m_PrpSpec.GetUpperBound(0)
             With m_PrpSpec(intIdx)
-                If .ewPrpLevel.ToLower = m_NodeType.ToLower And CheckScope(.ewPrpScope) Then
+                If .ewPrpLevel.ToLower = sNodeType.ToLower And CheckScope(.ewPrpScope) Then
                     strAttrib = .ewPrpName
                     strNew = LoadValue(m_PrpSpec(intIdx))
                     blnNew = True

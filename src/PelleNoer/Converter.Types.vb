@@ -26,18 +26,18 @@ Partial Public Class Converter
             If Not [property] Is Nothing Then properties.Add([property])
         End If
         For Each p As AGProperty In properties
-            Dim agp As New AGProperty
+            Dim newProp As New AGProperty
             Dim key As String = replace
             If opr.ToLower = "startswith" Then
                 ' For example, find "Grid" and replace "List" turn "GridPageSize" into
                 ' "ListPageSize".
                 key = replace & p.Id.Substring(find.Length)
             End If
-            agp.Id = key
-            agp.Type = p.Type
-            agp.Value = p.Value
+            newProp.Id = key
+            newProp.Type = p.Type
+            newProp.Value = p.Value
             ' The renamed copy is appended, so renamed settings move to the end of the list.
-            json.Add(agp)
+            json.Add(newProp)
             json.Remove(p)
         Next
     End Sub
@@ -49,14 +49,14 @@ Partial Public Class Converter
     Private Function GetTableAtt(ByRef ProjNode As XmlElement, TableName As String, ByRef AttName As String) As String
         Try
             GetTableAtt = ""
-            For Each xnode As XmlNode In ProjNode.ChildNodes
-                If xnode.Name.ToLower = "database" Then
-                    For Each ynode As XmlNode In xnode.ChildNodes
-                        If ynode.Name.ToLower = "table" Then
-                            Dim strTbl As String = CType(ynode, XmlElement).GetAttribute("TblName")
+            For Each dbNode As XmlNode In ProjNode.ChildNodes
+                If dbNode.Name.ToLower = "database" Then
+                    For Each tableNode As XmlNode In dbNode.ChildNodes
+                        If tableNode.Name.ToLower = "table" Then
+                            Dim strTbl As String = CType(tableNode, XmlElement).GetAttribute("TblName")
                             ' Only the first table whose TblName matches is read. The name
                             ' comparison ignores case.
-                            If TableName = strTbl Then Return CType(ynode, XmlElement).GetAttribute(AttName)
+                            If TableName = strTbl Then Return CType(tableNode, XmlElement).GetAttribute(AttName)
                         End If
                     Next
                 End If
@@ -71,13 +71,13 @@ Partial Public Class Converter
     ''' </summary>
     Private Function SetTableAtt(ByRef ProjNode As XmlElement, TableName As String, ByRef AttName As String, Value As String) As Boolean
         Try
-            For Each xnode As XmlNode In ProjNode.ChildNodes
-                If xnode.Name.ToLower = "database" Then
-                    For Each ynode As XmlNode In xnode.ChildNodes
-                        If ynode.Name.ToLower = "table" Then
-                            Dim strTbl As String = CType(ynode, XmlElement).GetAttribute("TblName")
+            For Each dbNode As XmlNode In ProjNode.ChildNodes
+                If dbNode.Name.ToLower = "database" Then
+                    For Each tableNode As XmlNode In dbNode.ChildNodes
+                        If tableNode.Name.ToLower = "table" Then
+                            Dim strTbl As String = CType(tableNode, XmlElement).GetAttribute("TblName")
                             If TableName = strTbl Then
-                                CType(ynode, XmlElement).SetAttribute(AttName, Value)
+                                CType(tableNode, XmlElement).SetAttribute(AttName, Value)
                                 Return True
                             End If
                         End If
