@@ -16,8 +16,8 @@ Partial Public Class Converter
     ' Inputs:		ProjNode
     '*********************************************************
     Private Sub ProcessDashboard(ByRef ProjNode As XmlElement)
-        Dim aTableNode As XmlNode
-        Dim anItemNode As XmlNode
+        Dim aProjChildNode As XmlNode
+        Dim aTblNode As XmlNode
         Dim sTableType As String
 
         ' The whole pass runs only when an upgrade is both required and allowed, the source
@@ -32,62 +32,62 @@ Partial Public Class Converter
 
             ' Only direct children named database or customscript are changed. Every other project
             ' child is left as it is.
-            For Each aTableNode In ProjNode.ChildNodes
-                Select Case aTableNode.Name.ToLower
+            For Each aProjChildNode In ProjNode.ChildNodes
+                Select Case aProjChildNode.Name.ToLower
                     Case "database"
-                        For Each anItemNode In aTableNode.ChildNodes
-                            Select Case anItemNode.Name.ToLower
+                        For Each aTblNode In aProjChildNode.ChildNodes
+                            Select Case aTblNode.Name.ToLower
                                 Case "table"
                                     ' GetAttribute returns an empty string when the attribute is
                                     ' missing. A table without TblReportType therefore takes the
                                     ' Case Else branch and has its chart codes renamed.
-                                    sTableType = CType(anItemNode, XmlElement).GetAttribute("TblReportType")
+                                    sTableType = CType(aTblNode, XmlElement).GetAttribute("TblReportType")
                                     ' Option Compare Text makes this match case-insensitive, so
                                     ' "Dashboard" also counts as a dashboard table.
                                     Select Case sTableType
                                         Case "dashboard"
                                             'move chart item list from ItemList (WebObjectList) to DashboardItem
-                                            Dim aDBChartNodeArray As New List(Of XmlNode)
-                                            For Each aTblPropNode As XmlNode In anItemNode.ChildNodes
-                                                If aTblPropNode.Name.ToLower = "chart" Then
-                                                    Dim sItemName As String = CType(aTblPropNode, XmlElement).GetAttribute("ChartName")
+                                            Dim aChartNodeList As New List(Of XmlNode)
+                                            For Each aChartNode As XmlNode In aTblNode.ChildNodes
+                                                If aChartNode.Name.ToLower = "chart" Then
+                                                    Dim sItemName As String = CType(aChartNode, XmlElement).GetAttribute("ChartName")
                                                     Dim sType As String = "Chart"
-                                                    Dim sSourceTable As String = CType(aTblPropNode, XmlElement).GetAttribute("ChartSourceTable")
-                                                    Dim sSourceChart As String = CType(aTblPropNode, XmlElement).GetAttribute("ChartSourceChart")
-                                                    Dim sChartWidth As String = CType(aTblPropNode, XmlElement).GetAttribute("ChartWidth")
-                                                    Dim sChartHeight As String = CType(aTblPropNode, XmlElement).GetAttribute("ChartHeight")
+                                                    Dim sSourceTable As String = CType(aChartNode, XmlElement).GetAttribute("ChartSourceTable")
+                                                    Dim sSourceChart As String = CType(aChartNode, XmlElement).GetAttribute("ChartSourceChart")
+                                                    Dim sChartWidth As String = CType(aChartNode, XmlElement).GetAttribute("ChartWidth")
+                                                    Dim sChartHeight As String = CType(aChartNode, XmlElement).GetAttribute("ChartHeight")
 
                                                     ' The new element has no namespace. Missing chart
                                                     ' attributes are copied as empty strings rather than
                                                     ' left out.
-                                                    Dim aDBChartNode As XmlNode = ProjNode.OwnerDocument.CreateNode(XmlNodeType.Element, "DashboardItem", "")
-                                                    CType(aDBChartNode, XmlElement).SetAttribute("Name", sItemName)
-                                                    CType(aDBChartNode, XmlElement).SetAttribute("Type", sType)
-                                                    CType(aDBChartNode, XmlElement).SetAttribute("SourceTable", sSourceTable)
-                                                    CType(aDBChartNode, XmlElement).SetAttribute("SourceChart", sSourceChart)
-                                                    CType(aDBChartNode, XmlElement).SetAttribute("ChartWidth", sChartWidth)
-                                                    CType(aDBChartNode, XmlElement).SetAttribute("ChartHeight", sChartHeight)
+                                                    Dim aDashboardItemNode As XmlNode = ProjNode.OwnerDocument.CreateNode(XmlNodeType.Element, "DashboardItem", "")
+                                                    CType(aDashboardItemNode, XmlElement).SetAttribute("Name", sItemName)
+                                                    CType(aDashboardItemNode, XmlElement).SetAttribute("Type", sType)
+                                                    CType(aDashboardItemNode, XmlElement).SetAttribute("SourceTable", sSourceTable)
+                                                    CType(aDashboardItemNode, XmlElement).SetAttribute("SourceChart", sSourceChart)
+                                                    CType(aDashboardItemNode, XmlElement).SetAttribute("ChartWidth", sChartWidth)
+                                                    CType(aDashboardItemNode, XmlElement).SetAttribute("ChartHeight", sChartHeight)
                                                     ' The appended node is named DashboardItem, not
                                                     ' chart. So even if this loop reaches it, it is
                                                     ' never converted a second time.
-                                                    anItemNode.AppendChild(aDBChartNode)
+                                                    aTblNode.AppendChild(aDashboardItemNode)
 
-                                                    aDBChartNodeArray.Add(aTblPropNode)
+                                                    aChartNodeList.Add(aChartNode)
 
                                                 End If
                                             Next
                                             'remove these chart child nodes from the table node after, 
                                             'to avoid causing collection modified exception on the enumerator
-                                            For Each aTblPropNode As XmlNode In aDBChartNodeArray
-                                                anItemNode.RemoveChild(aTblPropNode)
+                                            For Each aChartNode As XmlNode In aChartNodeList
+                                                aTblNode.RemoveChild(aChartNode)
                                             Next
                                         Case Else
                                             ' Only non-dashboard tables get this renaming. Charts
                                             ' in dashboard tables are removed above instead.
-                                            For Each anItemItemNode As XmlNode In anItemNode.ChildNodes
-                                                Select Case anItemItemNode.Name.ToLower
+                                            For Each aTblChildNode As XmlNode In aTblNode.ChildNodes
+                                                Select Case aTblChildNode.Name.ToLower
                                                     Case "chart"
-                                                        Dim sChartType As String = CType(anItemItemNode, XmlElement).GetAttribute("ChartType")
+                                                        Dim sChartType As String = CType(aTblChildNode, XmlElement).GetAttribute("ChartType")
                                                         ' Old codes map to new ones, for example "104"
                                                         ' becomes "1104" and "2" becomes "1005". Any code
                                                         ' not listed, including a missing one (empty
@@ -150,7 +150,7 @@ Partial Public Class Converter
                                                         End Select
                                                         ' The attribute is always written, so a chart that
                                                         ' had no ChartType gains ChartType="1001".
-                                                        CType(anItemItemNode, XmlElement).SetAttribute("ChartType", sChartType)
+                                                        CType(aTblChildNode, XmlElement).SetAttribute("ChartType", sChartType)
                                                     Case Else
                                                         'noop
                                                 End Select
@@ -161,10 +161,10 @@ Partial Public Class Converter
                             End Select
                         Next
                     Case "customscript"
-                        Dim sScriptType As String = CType(aTableNode, XmlElement).GetAttribute("ScriptType")
-                        Dim sCodeType As String = CType(aTableNode, XmlElement).GetAttribute("ScriptCodeType")
-                        Dim sScriptName As String = CType(aTableNode, XmlElement).GetAttribute("ScriptName")
-                        Dim sCtrlID As String = CType(aTableNode, XmlElement).GetAttribute("ScriptCtrlID")
+                        Dim sScriptType As String = CType(aProjChildNode, XmlElement).GetAttribute("ScriptType")
+                        Dim sCodeType As String = CType(aProjChildNode, XmlElement).GetAttribute("ScriptCodeType")
+                        Dim sScriptName As String = CType(aProjChildNode, XmlElement).GetAttribute("ScriptName")
+                        Dim sCtrlID As String = CType(aProjChildNode, XmlElement).GetAttribute("ScriptCtrlID")
                         ' Option Compare Text makes all four checks case-insensitive. Only the
                         ' dashboard table's custom template is rewritten.
                         If sScriptType = "Template" _
@@ -174,11 +174,11 @@ Partial Public Class Converter
 
                             ' The script element's first child holds the template body. An empty
                             ' element has none and is left as it is.
-                            Dim sScriptBody As String = aTableNode.ChildNodes(0)?.InnerText
+                            Dim sScriptBody As String = aProjChildNode.ChildNodes(0)?.InnerText
                             If Not String.IsNullOrEmpty(sScriptBody) Then
                                 'replace {{{chartX}}} in text item custom template with corresponding {{{itemX}}}
                                 sScriptBody = Regex.Replace(sScriptBody, "\{{3}chart(\d+)\}{3}", "{{{item$1}}}", RegexOptions.IgnoreCase)
-                                aTableNode.ChildNodes(0).InnerText = sScriptBody
+                                aProjChildNode.ChildNodes(0).InnerText = sScriptBody
                             End If
                         End If
                     Case Else

@@ -26,10 +26,10 @@ Partial Public Class Converter
         Dim sScriptName As String
         Dim sCtrlID As String
         Dim sL1Key As String
-        Dim sRlDebugCode As String
-        Dim sVbDebugCode As String
+        Dim sChartRenderedCode As String
+        Dim sChartRenderingCode As String
         Dim sScriptLanguage As String = "" ' PHP
-        Dim AjaxPagerXml As XmlElement
+        Dim oChartScript As XmlElement
 
         ' Moving a DBAPP project across version 2 drops every direct CustomScript child of
         ' ProjNode rather than converting it.
@@ -144,11 +144,11 @@ Partial Public Class Converter
         End If
 
         ' Update
-        sVbDebugCode = ""
+        sChartRenderingCode = ""
         ' These two accumulators collect the bodies of all table-level Chart_Rendering and
         ' Chart_Rendered scripts across the whole loop. Each body is wrapped in a TblVar test, so
         ' one global function can serve every table.
-        sRlDebugCode = ""
+        sChartRenderedCode = ""
         If (m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 5 And m_TargetIntVer >= 5) Then
             ' Nodes to drop are collected here and removed only after the For Each ends. Removing
             ' a child while enumerating ProjNode.ChildNodes would disturb the enumeration.
@@ -252,10 +252,10 @@ Partial Public Class Converter
                                     ' Example for ScriptL1Key "orders": If ($this->TblVar ==
                                     ' "orders") { body }. The key is placed between the double
                                     ' quotes as it is.
-                                    sVbDebugCode &= Environment.NewLine & "If ($this->TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
+                                    sChartRenderingCode &= Environment.NewLine & "If ($this->TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
                                     arrRemoveNodes.Add(objChildNode)
                                 ElseIf sScriptName?.ToLower() = "chart_rendered" Then
-                                    sRlDebugCode &= Environment.NewLine & "If ($this->TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
+                                    sChartRenderedCode &= Environment.NewLine & "If ($this->TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
                                     arrRemoveNodes.Add(objChildNode)
                                 End If
                             End If
@@ -287,10 +287,10 @@ Partial Public Class Converter
                             If iPos1 >= 0 And iPos2 >= 0 And iPos2 > iPos1 Then
                                 sScriptCode = sScriptCode.Substring(iPos1 + 1, iPos2 - iPos1 - 1)
                                 If sScriptName?.ToLower() = "chart_rendering" Then
-                                    sVbDebugCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
+                                    sChartRenderingCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
                                     arrRemoveNodes.Add(objChildNode)
                                 ElseIf sScriptName?.ToLower() = "chart_rendered" Then
-                                    sRlDebugCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
+                                    sChartRenderedCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
                                     arrRemoveNodes.Add(objChildNode)
                                 End If
                             End If
@@ -317,10 +317,10 @@ Partial Public Class Converter
                                 If iPos1 >= 0 And iPos2 >= 0 And iPos2 > iPos1 Then
                                     sScriptCode = sScriptCode.Substring(iPos1 + 1, iPos2 - iPos1 - 1)
                                     If sScriptName?.ToLower() = "chart_rendering" Then
-                                        sVbDebugCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
+                                        sChartRenderingCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
                                         arrRemoveNodes.Add(objChildNode)
                                     ElseIf sScriptName?.ToLower() = "chart_rendered" Then
-                                        sRlDebugCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
+                                        sChartRenderedCode &= Environment.NewLine & "If TblVar = """ & sL1Key & """ Then" & Environment.NewLine & sScriptCode & Environment.NewLine & "End If" & Environment.NewLine
                                         arrRemoveNodes.Add(objChildNode)
                                     End If
                                 End If
@@ -330,10 +330,10 @@ Partial Public Class Converter
                                 If iPos1 >= 0 And iPos2 >= 0 And iPos2 > iPos1 Then
                                     sScriptCode = sScriptCode.Substring(iPos1 + 1, iPos2 - iPos1 - 1)
                                     If sScriptName?.ToLower() = "chart_rendering" Then
-                                        sVbDebugCode &= Environment.NewLine & "If (TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
+                                        sChartRenderingCode &= Environment.NewLine & "If (TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
                                         arrRemoveNodes.Add(objChildNode)
                                     ElseIf sScriptName?.ToLower() = "chart_rendered" Then
-                                        sRlDebugCode &= Environment.NewLine & "If (TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
+                                        sChartRenderedCode &= Environment.NewLine & "If (TblVar == """ & sL1Key & """) {" & Environment.NewLine & sScriptCode & Environment.NewLine & "}" & Environment.NewLine
                                         arrRemoveNodes.Add(objChildNode)
                                     End If
                                 End If
@@ -350,122 +350,122 @@ Partial Public Class Converter
             If m_TargetProduct = "PHR" Then
                 ' The new global elements are appended after the loop, so the loop above never
                 ' sees them, but every later block in this method does.
-                If Not String.IsNullOrEmpty(sVbDebugCode) Then
-                    sVbDebugCode = "// Chart Rendering Event" & Environment.NewLine & _
+                If Not String.IsNullOrEmpty(sChartRenderingCode) Then
+                    sChartRenderingCode = "// Chart Rendering Event" & Environment.NewLine & _
                     "Function Chart_Rendering() {" & Environment.NewLine & _
-                    sVbDebugCode & Environment.NewLine & _
+                    sChartRenderingCode & Environment.NewLine & _
                     "}"
                     ' currentXmlDoc must be the document that owns ProjNode. AppendChild throws if
                     ' the new element belongs to another document.
-                    AjaxPagerXml = currentXmlDoc.CreateElement("CustomScript")
-                    SaveAttribute(AjaxPagerXml, "ScriptType", "Server")
-                    SaveAttribute(AjaxPagerXml, "ScriptCodeType", "Global")
-                    SaveAttribute(AjaxPagerXml, "ScriptName", "Chart_Rendering")
-                    SaveAttribute(AjaxPagerXml, "ScriptCtrlID", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL1Key", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL2Key", "")
-                    SaveCData(AjaxPagerXml, sVbDebugCode)
-                    ProjNode.AppendChild(AjaxPagerXml)
+                    oChartScript = currentXmlDoc.CreateElement("CustomScript")
+                    SaveAttribute(oChartScript, "ScriptType", "Server")
+                    SaveAttribute(oChartScript, "ScriptCodeType", "Global")
+                    SaveAttribute(oChartScript, "ScriptName", "Chart_Rendering")
+                    SaveAttribute(oChartScript, "ScriptCtrlID", "")
+                    SaveAttribute(oChartScript, "ScriptL1Key", "")
+                    SaveAttribute(oChartScript, "ScriptL2Key", "")
+                    SaveCData(oChartScript, sChartRenderingCode)
+                    ProjNode.AppendChild(oChartScript)
                 End If
-                If sRlDebugCode <> "" Then
-                    sRlDebugCode = "// Chart Rendered Event" & Environment.NewLine & _
+                If sChartRenderedCode <> "" Then
+                    sChartRenderedCode = "// Chart Rendered Event" & Environment.NewLine & _
                     "Function Chart_Rendered(&$chartxml) {" & Environment.NewLine & _
-                    sRlDebugCode & Environment.NewLine & _
+                    sChartRenderedCode & Environment.NewLine & _
                     "}"
-                    AjaxPagerXml = currentXmlDoc.CreateElement("CustomScript")
-                    SaveAttribute(AjaxPagerXml, "ScriptType", "Server")
-                    SaveAttribute(AjaxPagerXml, "ScriptCodeType", "Global")
-                    SaveAttribute(AjaxPagerXml, "ScriptName", "Chart_Rendered")
-                    SaveAttribute(AjaxPagerXml, "ScriptCtrlID", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL1Key", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL2Key", "")
-                    SaveCData(AjaxPagerXml, sRlDebugCode)
-                    ProjNode.AppendChild(AjaxPagerXml)
+                    oChartScript = currentXmlDoc.CreateElement("CustomScript")
+                    SaveAttribute(oChartScript, "ScriptType", "Server")
+                    SaveAttribute(oChartScript, "ScriptCodeType", "Global")
+                    SaveAttribute(oChartScript, "ScriptName", "Chart_Rendered")
+                    SaveAttribute(oChartScript, "ScriptCtrlID", "")
+                    SaveAttribute(oChartScript, "ScriptL1Key", "")
+                    SaveAttribute(oChartScript, "ScriptL2Key", "")
+                    SaveCData(oChartScript, sChartRenderedCode)
+                    ProjNode.AppendChild(oChartScript)
                 End If
             End If
             If m_TargetProduct = "ASR" Then
-                If Not String.IsNullOrEmpty(sVbDebugCode) Then
-                    sVbDebugCode = "' Chart Rendering event" & Environment.NewLine & _
+                If Not String.IsNullOrEmpty(sChartRenderingCode) Then
+                    sChartRenderingCode = "' Chart Rendering event" & Environment.NewLine & _
                     "Sub Chart_Rendering()" & Environment.NewLine & _
-                    sVbDebugCode & Environment.NewLine & _
+                    sChartRenderingCode & Environment.NewLine & _
                     "End Sub"
-                    AjaxPagerXml = currentXmlDoc.CreateElement("CustomScript")
-                    SaveAttribute(AjaxPagerXml, "ScriptType", "Server")
-                    SaveAttribute(AjaxPagerXml, "ScriptCodeType", "Global")
-                    SaveAttribute(AjaxPagerXml, "ScriptName", "Chart_Rendering")
-                    SaveAttribute(AjaxPagerXml, "ScriptCtrlID", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL1Key", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL2Key", "")
-                    SaveCData(AjaxPagerXml, sVbDebugCode)
-                    ProjNode.AppendChild(AjaxPagerXml)
+                    oChartScript = currentXmlDoc.CreateElement("CustomScript")
+                    SaveAttribute(oChartScript, "ScriptType", "Server")
+                    SaveAttribute(oChartScript, "ScriptCodeType", "Global")
+                    SaveAttribute(oChartScript, "ScriptName", "Chart_Rendering")
+                    SaveAttribute(oChartScript, "ScriptCtrlID", "")
+                    SaveAttribute(oChartScript, "ScriptL1Key", "")
+                    SaveAttribute(oChartScript, "ScriptL2Key", "")
+                    SaveCData(oChartScript, sChartRenderingCode)
+                    ProjNode.AppendChild(oChartScript)
                 End If
-                If Not String.IsNullOrEmpty(sRlDebugCode) Then
-                    sRlDebugCode = "' Chart Rendered event" & Environment.NewLine & _
+                If Not String.IsNullOrEmpty(sChartRenderedCode) Then
+                    sChartRenderedCode = "' Chart Rendered event" & Environment.NewLine & _
                     "Sub Chart_Rendered(chartxml)" & Environment.NewLine & _
-                    sRlDebugCode & Environment.NewLine & _
+                    sChartRenderedCode & Environment.NewLine & _
                     "End Sub"
-                    AjaxPagerXml = currentXmlDoc.CreateElement("CustomScript")
-                    SaveAttribute(AjaxPagerXml, "ScriptType", "Server")
-                    SaveAttribute(AjaxPagerXml, "ScriptCodeType", "Global")
-                    SaveAttribute(AjaxPagerXml, "ScriptName", "Chart_Rendered")
-                    SaveAttribute(AjaxPagerXml, "ScriptCtrlID", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL1Key", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL2Key", "")
-                    SaveCData(AjaxPagerXml, sRlDebugCode)
-                    ProjNode.AppendChild(AjaxPagerXml)
+                    oChartScript = currentXmlDoc.CreateElement("CustomScript")
+                    SaveAttribute(oChartScript, "ScriptType", "Server")
+                    SaveAttribute(oChartScript, "ScriptCodeType", "Global")
+                    SaveAttribute(oChartScript, "ScriptName", "Chart_Rendered")
+                    SaveAttribute(oChartScript, "ScriptCtrlID", "")
+                    SaveAttribute(oChartScript, "ScriptL1Key", "")
+                    SaveAttribute(oChartScript, "ScriptL2Key", "")
+                    SaveCData(oChartScript, sChartRenderedCode)
+                    ProjNode.AppendChild(oChartScript)
                 End If
             End If
             If m_TargetProduct = "ASRX" Then
-                If Not String.IsNullOrEmpty(sVbDebugCode) Then
-                    AjaxPagerXml = currentXmlDoc.CreateElement("CustomScript")
+                If Not String.IsNullOrEmpty(sChartRenderingCode) Then
+                    oChartScript = currentXmlDoc.CreateElement("CustomScript")
                     ' sScriptLanguage still holds the ScriptLanguage of the last CustomScript the
                     ' loop read. The merged ASRX functions take that language, not one taken from
                     ' the chart scripts.
                     If sScriptLanguage = "VB" Then
-                        SaveAttribute(AjaxPagerXml, "ScriptLanguage", "VB")
-                        sVbDebugCode = "' Chart Rendering event" & Environment.NewLine & _
+                        SaveAttribute(oChartScript, "ScriptLanguage", "VB")
+                        sChartRenderingCode = "' Chart Rendering event" & Environment.NewLine & _
                         "Public Sub Chart_Rendering(chart As crChart)" & Environment.NewLine & _
-                        sVbDebugCode & Environment.NewLine & _
+                        sChartRenderingCode & Environment.NewLine & _
                         "End Sub"
                     Else
-                        SaveAttribute(AjaxPagerXml, "ScriptLanguage", "C#")
-                        sVbDebugCode = "// Chart Rendering event" & Environment.NewLine & _
+                        SaveAttribute(oChartScript, "ScriptLanguage", "C#")
+                        sChartRenderingCode = "// Chart Rendering event" & Environment.NewLine & _
                         "public void Chart_Rendering(crChart chart) {" & Environment.NewLine & _
-                        sVbDebugCode & Environment.NewLine & _
+                        sChartRenderingCode & Environment.NewLine & _
                         "}"
                     End If
-                    SaveAttribute(AjaxPagerXml, "ScriptType", "Server")
-                    SaveAttribute(AjaxPagerXml, "ScriptCodeType", "Global")
-                    SaveAttribute(AjaxPagerXml, "ScriptName", "Chart_Rendering")
-                    SaveAttribute(AjaxPagerXml, "ScriptCtrlID", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL1Key", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL2Key", "")
-                    SaveCData(AjaxPagerXml, sVbDebugCode)
-                    ProjNode.AppendChild(AjaxPagerXml)
+                    SaveAttribute(oChartScript, "ScriptType", "Server")
+                    SaveAttribute(oChartScript, "ScriptCodeType", "Global")
+                    SaveAttribute(oChartScript, "ScriptName", "Chart_Rendering")
+                    SaveAttribute(oChartScript, "ScriptCtrlID", "")
+                    SaveAttribute(oChartScript, "ScriptL1Key", "")
+                    SaveAttribute(oChartScript, "ScriptL2Key", "")
+                    SaveCData(oChartScript, sChartRenderingCode)
+                    ProjNode.AppendChild(oChartScript)
                 End If
-                If sRlDebugCode <> "" Then
-                    AjaxPagerXml = currentXmlDoc.CreateElement("CustomScript")
+                If sChartRenderedCode <> "" Then
+                    oChartScript = currentXmlDoc.CreateElement("CustomScript")
                     If sScriptLanguage = "VB" Then
-                        SaveAttribute(AjaxPagerXml, "ScriptLanguage", "VB")
-                        sRlDebugCode = "' Chart Rendered event" & Environment.NewLine & _
+                        SaveAttribute(oChartScript, "ScriptLanguage", "VB")
+                        sChartRenderedCode = "' Chart Rendered event" & Environment.NewLine & _
                         "Public Sub Chart_Rendered(chart As crChart, ByRef chartxml As String)" & Environment.NewLine & _
-                        sRlDebugCode & Environment.NewLine & _
+                        sChartRenderedCode & Environment.NewLine & _
                         "End Sub"
                     Else
-                        SaveAttribute(AjaxPagerXml, "ScriptLanguage", "C#")
-                        sRlDebugCode = "// Chart Rendered event" & Environment.NewLine & _
+                        SaveAttribute(oChartScript, "ScriptLanguage", "C#")
+                        sChartRenderedCode = "// Chart Rendered event" & Environment.NewLine & _
                         "public void Chart_Rendered(crChart chart, ref string chartxml) {" & Environment.NewLine & _
-                        sRlDebugCode & Environment.NewLine & _
+                        sChartRenderedCode & Environment.NewLine & _
                         "}"
                     End If
-                    SaveAttribute(AjaxPagerXml, "ScriptType", "Server")
-                    SaveAttribute(AjaxPagerXml, "ScriptCodeType", "Global")
-                    SaveAttribute(AjaxPagerXml, "ScriptName", "Chart_Rendered")
-                    SaveAttribute(AjaxPagerXml, "ScriptCtrlID", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL1Key", "")
-                    SaveAttribute(AjaxPagerXml, "ScriptL2Key", "")
-                    SaveCData(AjaxPagerXml, sRlDebugCode)
-                    ProjNode.AppendChild(AjaxPagerXml)
+                    SaveAttribute(oChartScript, "ScriptType", "Server")
+                    SaveAttribute(oChartScript, "ScriptCodeType", "Global")
+                    SaveAttribute(oChartScript, "ScriptName", "Chart_Rendered")
+                    SaveAttribute(oChartScript, "ScriptCtrlID", "")
+                    SaveAttribute(oChartScript, "ScriptL1Key", "")
+                    SaveAttribute(oChartScript, "ScriptL2Key", "")
+                    SaveCData(oChartScript, sChartRenderedCode)
+                    ProjNode.AppendChild(oChartScript)
                 End If
             End If
         End If
@@ -786,7 +786,7 @@ Partial Public Class Converter
                     ElseIf sScriptType = "Template" Then ' Convert from curly braces in unescaped macros {a} to {{{a}}}
                         ' The lookbehind skips "{{" that is already part of "{{{", so macros
                         ' already in that form are not matched again.
-                        sScriptCode = Regex.Replace(sScriptCode, "(?<!{){{[:>]\s*(\w+)\s*}}", AddressOf ConvertPhpTemplateFn2)
+                        sScriptCode = Regex.Replace(sScriptCode, "(?<!{){{[:>]\s*(\w+)\s*}}", AddressOf ConvertPhpTemplateMacro)
                     End If
                     ' ScriptCtrlID is written only when ConvertCtrlID returns a different value.
                     Dim sCtrlId2 As String = ConvertCtrlID(sCtrlID)
@@ -1528,7 +1528,6 @@ Partial Public Class Converter
                     engine.Execute(slimToSymfonyScript)
                     slimToSymfony = engine.Script.SlimToSymfony
                 Catch ex As Exception
-                    Dim msg = ex.Message
                 End Try
             End If
             ' Set namespace (for PHP product only)
@@ -1540,14 +1539,14 @@ Partial Public Class Converter
             End If
             ' Handle action routes
             Dim arrDeleteNodes As New List(Of XmlNode)
-            Dim docNode As XmlNode = Nothing ' The docnode receives the new tables
+            Dim dbNode As XmlNode = Nothing ' Receives the new tables
             For Each objChildNode As XmlNode In ProjNode.ChildNodes
                 ' The first "database" child becomes the parent of the new controller tables. It
                 ' is found inside this same loop, so a Route_Action or Api_Action script that
                 ' comes before it is not moved.
-                If docNode Is Nothing Then
+                If dbNode Is Nothing Then
                     If objChildNode.Name.ToLower() = "database" Then
-                        docNode = objChildNode
+                        dbNode = objChildNode
                     End If
                 End If
                 If objChildNode.Name.ToLower() = "customscript" Then
@@ -1644,7 +1643,7 @@ Partial Public Class Converter
                     End If
 
                     ' Convert actions to the Content script of a new custom table
-                    If sScriptName = "Route_Action" And docNode IsNot Nothing Then
+                    If sScriptName = "Route_Action" And dbNode IsNot Nothing Then
                         ' Each Route_Action script adds its own Table element. Nothing checks for
                         ' an existing RouteActionController.php table.
                         Dim routeNode As XmlElement = ProjNode.OwnerDocument.CreateElement("Table")
@@ -1655,9 +1654,9 @@ Partial Public Class Converter
                         routeNode.SetAttribute("OutputFolder", "controllers/")
                         routeNode.SetAttribute("TblGen", "1")
                         routeNode.SetAttribute("TblList", "1")
-                        ' The element comes from ProjNode.OwnerDocument, the document docNode
+                        ' The element comes from ProjNode.OwnerDocument, the document dbNode
                         ' belongs to, so AppendChild accepts it.
-                        docNode.AppendChild(routeNode)
+                        dbNode.AppendChild(routeNode)
                         DirectCast(objChildNode, XmlElement).SetAttribute("ScriptType", "Template")
                         DirectCast(objChildNode, XmlElement).SetAttribute("ScriptCodeType", "Table")
                         DirectCast(objChildNode, XmlElement).SetAttribute("ScriptName", "Content")
@@ -1679,7 +1678,7 @@ Partial Public Class Converter
                     End If
                     ' Same move for Api_Action, into ApiActionController.php. As above, a script
                     ' that comes before the Database element is not moved.
-                    If sScriptName = "Api_Action" And docNode IsNot Nothing Then
+                    If sScriptName = "Api_Action" And dbNode IsNot Nothing Then
                         Dim routeNode As XmlElement = ProjNode.OwnerDocument.CreateElement("Table")
                         routeNode.SetAttribute("TblName", "ApiActionController.php")
                         routeNode.SetAttribute("TblType", "REPORT")
@@ -1688,7 +1687,7 @@ Partial Public Class Converter
                         routeNode.SetAttribute("OutputFolder", "controllers/")
                         routeNode.SetAttribute("TblGen", "1")
                         routeNode.SetAttribute("TblList", "1")
-                        docNode.AppendChild(routeNode)
+                        dbNode.AppendChild(routeNode)
                         DirectCast(objChildNode, XmlElement).SetAttribute("ScriptType", "Template")
                         DirectCast(objChildNode, XmlElement).SetAttribute("ScriptCodeType", "Table")
                         DirectCast(objChildNode, XmlElement).SetAttribute("ScriptName", "Content")

@@ -11,10 +11,10 @@ Partial Public Class Converter
 
     Private Sub ProcessExtensions(ByRef oNode As XmlElement)
         Dim sExtName As String, sLCName As String, sTemplate As String = ""
-        Dim sOldName As String = "", sElemName As String
+        Dim sNewName As String = "", sElemName As String
         Dim bJSCalendar As Boolean = False
-        Dim oExtension As XmlElement, oDatabase As XmlElement, oTable As XmlElement, oExtProject As XmlElement
-        Dim sAttribute As String, sValue As String, sValue2 As String, sValue3 As String, sValue4 As String
+        Dim oExtension As XmlElement, oDatabase As XmlElement, oTable As XmlElement
+        Dim sAttribute As String, sValue As String, sValue2 As String, sValue3 As String
 
         ' This first step runs only for sources below version 3 with m_TargetPrdType 1. Sources
         ' below version 2 also get old display names mapped to extension names, an XmlFile derived
@@ -30,47 +30,46 @@ Partial Public Class Converter
                                 Case "DHTML Editor"
                                     sTemplate = CType(oChildNode, XmlElement).GetAttribute("Template")
                                     If sTemplate = "tinymce.zip" Then
-                                        sOldName = "TinyMCE"
+                                        sNewName = "TinyMCE"
                                     Else
-                                        sOldName = "FCKeditor"
+                                        sNewName = "FCKeditor"
                                     End If
                                 Case "Popup Calendar"
-                                    sOldName = "JSCalendar"
+                                    sNewName = "JSCalendar"
                                     bJSCalendar = True
                                 Case "CAPTCHA"
                                     If m_TargetProduct = "ASP" Then
-                                        sOldName = "AspCaptcha"
+                                        sNewName = "AspCaptcha"
                                     ElseIf m_TargetProduct = "ASPX" Then
-                                        sOldName = "ASPNETCaptcha"
+                                        sNewName = "ASPNETCaptcha"
                                     Else
-                                        sOldName = "CAPTCHA"
+                                        sNewName = "CAPTCHA"
                                     End If
                                 Case "Container"
-                                    sOldName = "YUIContainer"
+                                    sNewName = "YUIContainer"
                                 Case "Upload"
-                                    sOldName = "AspUpload"
+                                    sNewName = "AspUpload"
                                 Case "Image Resize"
                                     If m_TargetProduct = "ASP" Then
-                                        sOldName = "AspJpeg"
+                                        sNewName = "AspJpeg"
                                     ElseIf m_TargetProduct = "ASPX" Then
-                                        sOldName = "ASPNETResize"
+                                        sNewName = "ASPNETResize"
                                     Else
-                                        sOldName = "PHP Thumbnailer Class"
+                                        sNewName = "PHP Thumbnailer Class"
                                     End If
                                 Case Else
-                                    sOldName = sExtName
+                                    sNewName = sExtName
                             End Select
 
                             ' Case Else writes the same name back, so every extension of these
                             ' sources gets Name, XmlFile and Enabled written.
-                            CType(oChildNode, XmlElement).SetAttribute("Name", sOldName)
+                            CType(oChildNode, XmlElement).SetAttribute("Name", sNewName)
                             sTemplate = CType(oChildNode, XmlElement).GetAttribute("Template")
                             ' Example: Template "tinymce.zip" gives XmlFile "tinymce.xml". An
                             ' empty Template gives an empty XmlFile.
                             sTemplate = sTemplate.Replace(".zip", ".xml")
                             CType(oChildNode, XmlElement).SetAttribute("XmlFile", sTemplate)
-                            sOldName = "1"
-                            CType(oChildNode, XmlElement).SetAttribute("Enabled", sOldName)
+                            CType(oChildNode, XmlElement).SetAttribute("Enabled", "1")
 
                             If sExtName = "Container" Then
                                 oExtension = currentXmlDoc.CreateElement("ExtProject")
@@ -202,9 +201,6 @@ Partial Public Class Converter
                             Next
                         End If
                 End Select
-                ' Assigning the loop variable does not change which node the enumerator yields
-                ' next.
-                oChildNode = Nothing
             Next
         End If
 
@@ -533,12 +529,12 @@ Partial Public Class Converter
             ' For m_TargetPrdType 2, an enabled DateTimePicker with an empty Template is appended
             ' when neither JSCalendar nor DateTimePicker was found.
             If Not bUseDateTimePicker AndAlso m_TargetPrdType = 2 Then
-                oTable = currentXmlDoc.CreateElement("Extension")
-                oNode.AppendChild(oTable)
-                oTable.SetAttribute("Name", "DateTimePicker")
-                oTable.SetAttribute("Template", "")
-                oTable.SetAttribute("XmlFile", "datetimepicker.xml")
-                oTable.SetAttribute("Enabled", "1")
+                oExtension = currentXmlDoc.CreateElement("Extension")
+                oNode.AppendChild(oExtension)
+                oExtension.SetAttribute("Name", "DateTimePicker")
+                oExtension.SetAttribute("Template", "")
+                oExtension.SetAttribute("XmlFile", "datetimepicker.xml")
+                oExtension.SetAttribute("Enabled", "1")
             End If
         End If
 

@@ -332,11 +332,11 @@ Partial Public Class Converter
             Next
         End If
 
-        Dim regkeypath_msdb As String = "Software\" & p_prodname & "\" & p_ver & "\Settings\Database"
-        Dim subkey_msdb As RegistryKey = regkey.OpenSubKey(regkeypath_msdb)
+        Dim regkeypath_database As String = "Software\" & p_prodname & "\" & p_ver & "\Settings\Database"
+        Dim subkey_database As RegistryKey = regkey.OpenSubKey(regkeypath_database)
 
-        Dim regkeypath_msdbtbl As String = "Software\" & p_prodname & "\" & p_ver & "\Settings\Table"
-        Dim subkey_msdbtbl As RegistryKey = regkey.OpenSubKey(regkeypath_msdbtbl)
+        Dim regkeypath_table As String = "Software\" & p_prodname & "\" & p_ver & "\Settings\Table"
+        Dim subkey_table As RegistryKey = regkey.OpenSubKey(regkeypath_table)
 
         Dim regkeypath_chart As String = "Software\" & p_prodname & "\" & p_ver & "\Settings\Chart"
         Dim subkey_chart As RegistryKey = regkey.OpenSubKey(regkeypath_chart)
@@ -346,14 +346,14 @@ Partial Public Class Converter
 
         Dim oChildNode As XmlNode
         For Each oChildNode In oNode.ChildNodes
-            Dim sNamespace As String
-            sNamespace = oChildNode.Name.ToLowerInvariant
-            If sNamespace = "database" Then
-                If Not subkey_msdb Is Nothing Then
-                    Dim valueNames As String() = subkey_msdb.GetValueNames()
+            Dim sNodeName As String
+            sNodeName = oChildNode.Name.ToLowerInvariant
+            If sNodeName = "database" Then
+                If Not subkey_database Is Nothing Then
+                    Dim valueNames As String() = subkey_database.GetValueNames()
                     For Each valueName As String In valueNames
-                        Dim value As Object = subkey_msdb.GetValue(valueName)
-                        Dim kind As RegistryValueKind = subkey_msdb.GetValueKind(valueName)
+                        Dim value As Object = subkey_database.GetValue(valueName)
+                        Dim kind As RegistryValueKind = subkey_database.GetValueKind(valueName)
 
                         ' For source product 2 the registry MaxUploadSize overwrites any existing
                         ' attribute; the SetRegValueToNode call that follows then leaves it alone
@@ -368,11 +368,11 @@ Partial Public Class Converter
                     ' This includes report copies appended during the conversion.
                     For Each oGrandChildNode As XmlNode In oChildNode.ChildNodes
                         If oGrandChildNode.Name.ToLowerInvariant = "table" Then
-                            If Not subkey_msdbtbl Is Nothing Then
-                                Dim valueNamesTbl As String() = subkey_msdbtbl.GetValueNames()
+                            If Not subkey_table Is Nothing Then
+                                Dim valueNamesTbl As String() = subkey_table.GetValueNames()
                                 For Each valueName As String In valueNamesTbl
-                                    Dim value As Object = subkey_msdbtbl.GetValue(valueName)
-                                    Dim kind As RegistryValueKind = subkey_msdbtbl.GetValueKind(valueName)
+                                    Dim value As Object = subkey_table.GetValue(valueName)
+                                    Dim kind As RegistryValueKind = subkey_table.GetValueKind(valueName)
                                     SetRegValueToNode(oGrandChildNode, valueName, value, kind)
                                 Next
                             End If
@@ -472,12 +472,11 @@ Partial Public Class Converter
     ''' </summary>
     Private Function ConvertExtensions(ByRef oNode As XmlElement) As Boolean
         Dim arrExt As List(Of String) = New List(Of String)
-        Dim sNamespace As String
+        Dim sNodeName As String
         For Each oChildNode As XmlNode In oNode.ChildNodes
-            sNamespace = oChildNode.Name.ToLower
-            If sNamespace = "extension" Then
+            sNodeName = oChildNode.Name.ToLower
+            If sNodeName = "extension" Then
                 Dim sExtName As String = CType(oChildNode, XmlElement).GetAttribute("Name")
-                Dim sExtTemplate As String = CType(oChildNode, XmlElement).GetAttribute("Template")?.ToLower()
                 Dim sExtXmlFile As String = CType(oChildNode, XmlElement).GetAttribute("XmlFile")?.ToLower()
                 If Not ExtensionFileExist(sExtName, sExtXmlFile) Then
                     arrExt.Add(sExtName)
@@ -525,19 +524,19 @@ Partial Public Class Converter
                                             ElseIf m_TargetProduct = "PHP" Then
                                                 findAGProperty = listExtProject.Find(Function(x) x.Id = "Overwrite")
                                                 If findAGProperty Is Nothing Then
-                                                    Dim overwritePorperty As AGProperty = New AGProperty()
-                                                    overwritePorperty.Id = "Overwrite"
-                                                    overwritePorperty.Type = "Boolean"
-                                                    overwritePorperty.Value = "1"
-                                                    listExtProject.Add(overwritePorperty)
+                                                    Dim newProp As AGProperty = New AGProperty()
+                                                    newProp.Id = "Overwrite"
+                                                    newProp.Type = "Boolean"
+                                                    newProp.Value = "1"
+                                                    listExtProject.Add(newProp)
                                                 End If
                                                 findAGProperty = listExtProject.Find(Function(x) x.Id = "Version")
                                                 If findAGProperty Is Nothing AndAlso sExtName.EndsWith("ckeditor", StringComparison.OrdinalIgnoreCase) Then
-                                                    Dim overwritePorperty As AGProperty = New AGProperty()
-                                                    overwritePorperty.Id = "Version"
-                                                    overwritePorperty.Type = "String"
-                                                    overwritePorperty.Value = "dev-full/stable" ' default version
-                                                    listExtProject.Add(overwritePorperty)
+                                                    Dim newProp As AGProperty = New AGProperty()
+                                                    newProp.Id = "Version"
+                                                    newProp.Type = "String"
+                                                    newProp.Value = "dev-full/stable" ' default version
+                                                    listExtProject.Add(newProp)
                                                 End If
                                             End If
                                             ' The list is serialised again for every target

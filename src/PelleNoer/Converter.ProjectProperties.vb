@@ -8,10 +8,6 @@ Imports Newtonsoft.Json
 Namespace PelleNoer
 Partial Public Class Converter
 
-#Region "Upgrade"
-
-#End Region
-
     ''' <summary>
     ''' An attribute on the project node counts as a property as well as an entry in the JSON list.
     ''' Each Properties child must hold a CDATA section as its first child, or the cast fails.
@@ -377,8 +373,8 @@ Partial Public Class Converter
                                             If Not String.IsNullOrEmpty(parentField) Then
                                                 For Each FldNode2 As XmlNode In TblNode.ChildNodes
                                                     If FldNode2.Name.ToLower = "field" Then
-                                                        Dim fld2 As String = CType(FldNode2, XmlElement).GetAttribute("FldName")
-                                                        If (fld2 = parentField) Then
+                                                        Dim fldName As String = CType(FldNode2, XmlElement).GetAttribute("FldName")
+                                                        If (fldName = parentField) Then
                                                             CType(FldNode2, XmlElement).SetAttribute("FldAutoFill", "1")
                                                             Exit For
                                                         End If
@@ -412,9 +408,9 @@ Partial Public Class Converter
                                             Dim Target As String = ""
                                             For Each FldNode2 As XmlNode In TblNode.ChildNodes
                                                 If FldNode2.Name.ToLower = "field" Then
-                                                    Dim fld1 As String = CType(FldNode2, XmlElement).GetAttribute("FldName")
-                                                    Dim fld2 As String = CType(FldNode2, XmlElement).GetAttribute("FldParentSelect")
-                                                    Dim fld3 As String = CType(FldNode2, XmlElement).GetAttribute("FldTagLnkDisplay")
+                                                    Dim childName As String = CType(FldNode2, XmlElement).GetAttribute("FldName")
+                                                    Dim parentName As String = CType(FldNode2, XmlElement).GetAttribute("FldParentSelect")
+                                                    Dim childDisplay As String = CType(FldNode2, XmlElement).GetAttribute("FldTagLnkDisplay")
                                                     ' Every field whose FldParentSelect names this field
                                                     ' is a fill target. Its display field goes into
                                                     ' Source and its own name goes into Target, at
@@ -422,15 +418,15 @@ Partial Public Class Converter
                                                     ' children City (display "CityName") and Zip
                                                     ' (display "ZipCode") give Source
                                                     ' "CityName||ZipCode" and Target "City||Zip".
-                                                    If FieldName = fld2 Then
+                                                    If FieldName = parentName Then
                                                         If Not String.IsNullOrEmpty(Source) Then
                                                             Source = Source & "||"
                                                         End If
-                                                        Source = Source & fld3
+                                                        Source = Source & childDisplay
                                                         If Not String.IsNullOrEmpty(Target) Then
                                                             Target = Target & "||"
                                                         End If
-                                                        Target = Target & fld1
+                                                        Target = Target & childName
                                                         ' The child keeps its parent link only if it also
                                                         ' has a filter field.
                                                         If String.IsNullOrEmpty(CType(FldNode2, XmlElement).GetAttribute("FldSelectFilterFld")) Then

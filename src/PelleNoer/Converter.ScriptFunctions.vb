@@ -223,7 +223,7 @@ Partial Public Class Converter
                 Output = Regex.Replace(Output, "\bCurrentForm\b", "currentForm") ' Replace CurrentForm
                 Output = Regex.Replace(Output, "\bCurrentSearchForm\b", "currentSearchForm") ' Replace CurrentSearchForm
                 Output = Regex.Replace(Output, "\bCurrentAdvancedSearchForm\b", "currentAdvancedSearchForm") ' Replace CurrentAdvancedSearchForm
-                Output = Regex.Replace(Output, "\bew_(\w+)", New MatchEvaluator(AddressOf ConvertPhpClientFn2))
+                Output = Regex.Replace(Output, "\bew_(\w+)", New MatchEvaluator(AddressOf ConvertEwClientFn))
                 ' The combined selectors go first so a list naming both buttons collapses into one
                 ' .social-auth-links a instead of two copies.
                 Output = Regex.Replace(Output, "\.btn-google,\s*\.btn-facebook\b", ".social-auth-links a") ' Replace .btn-google
@@ -238,7 +238,7 @@ Partial Public Class Converter
                 Output = Regex.Replace(Output, "\bOnError\b", "onError") ' Replace OnError
                 Output = Regex.Replace(Output, "\bCurrentPageID\b", "currentPageID") ' Replace CurrentPageID
                 Output = Regex.Replace(Output, "\bCurrentForm\b", "currentForm") ' Replace CurrentForm
-                Output = Regex.Replace(Output, "\bewr_(\w+)", New MatchEvaluator(AddressOf ConvertPhpClientFn3))
+                Output = Regex.Replace(Output, "\bewr_(\w+)", New MatchEvaluator(AddressOf ConvertEwrClientFn))
                 Output = Regex.Replace(Output, "\.btn-google,\s*\.btn-facebook\b", ".social-auth-links a") ' Replace .btn-google
                 Output = Regex.Replace(Output, "\.btn-facebook,\s*\.btn-google\b", ".social-auth-links a") ' Replace .btn-facebook
                 Output = Regex.Replace(Output, "\.btn-google\b", ".social-auth-links a") ' Replace .btn-google
@@ -262,13 +262,13 @@ Partial Public Class Converter
     ''' Only the first letter is lower-cased: ew_ShowMessage becomes ew.showMessage. The group comes
     ''' from \w+ and is never empty, so Substring(0, 1) cannot fail.
     ''' </summary>
-    Private Function ConvertPhpClientFn2(ByVal m As Match) As String
+    Private Function ConvertEwClientFn(ByVal m As Match) As String
         Dim sVar = m.Groups(1).Value
         Dim sVar2 = sVar.Substring(0, 1).ToLowerInvariant() & sVar.Substring(1)
         Return m.ToString().Replace("ew_" & sVar, "ew." & sVar2)
     End Function
 
-    Private Function ConvertPhpClientFn3(ByVal m As Match) As String
+    Private Function ConvertEwrClientFn(ByVal m As Match) As String
         Dim sVar = m.Groups(1).Value
         Dim sVar2 = sVar.Substring(0, 1).ToLowerInvariant() & sVar.Substring(1)
         Return m.ToString().Replace("ewr_" & sVar, "ew." & sVar2)
@@ -295,7 +295,7 @@ Partial Public Class Converter
     ''' Every occurrence of the captured text inside the match is wrapped, not just the captured
     ''' position. The wrapper adds a space on each side.
     ''' </summary>
-    Private Function ConvertPhpTemplateFn2(ByVal m As Match) As String
+    Private Function ConvertPhpTemplateMacro(ByVal m As Match) As String
         Dim sVar = m.Groups(1).Value
         Return m.ToString().Replace(sVar, " {{{dbvalue " & sVar & "}}} ")
     End Function

@@ -9,25 +9,25 @@ Namespace PelleNoer
         Private Function LoadRegValue(sClass As String, sSection As String, sKey As String) As String
             Try
                 'get value from registry
-                Dim objhive As Microsoft.Win32.RegistryKey = Nothing
+                Dim regKey As Microsoft.Win32.RegistryKey = Nothing
                 If sClass.ToLower = "hklm" Then
-                    objhive = Microsoft.Win32.Registry.LocalMachine
-                    objhive = objhive.OpenSubKey(sSection)
-                    If IsNothing(objhive) Then
+                    regKey = Microsoft.Win32.Registry.LocalMachine
+                    regKey = regKey.OpenSubKey(sSection)
+                    If IsNothing(regKey) Then
                         ' String.Replace matches case exactly, so the 32-bit registry view is only
                         ' tried when the section is spelled "Software\" in that casing.
-                        objhive = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sSection.Replace("Software\", "Software\WOW6432Node\"))
+                        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sSection.Replace("Software\", "Software\WOW6432Node\"))
                     End If
                 Else
-                    objhive = Microsoft.Win32.Registry.CurrentUser
-                    objhive = objhive.OpenSubKey(sSection)
+                    regKey = Microsoft.Win32.Registry.CurrentUser
+                    regKey = regKey.OpenSubKey(sSection)
                 End If
-                If IsNothing(objhive) Then
+                If IsNothing(regKey) Then
                     Return String.Empty
                 End If
                 ' A missing value gives the String.Empty default, not Nothing, so a missing value,
                 ' a missing key and any exception all look the same to callers.
-                Dim o = objhive.GetValue(sKey, String.Empty)
+                Dim o = regKey.GetValue(sKey, String.Empty)
                 If IsNothing(o) Then
                     Return String.Empty
                 End If
@@ -331,7 +331,6 @@ Namespace PelleNoer
             If m_UpgradeRequired And m_AllowUpgrade Then
                 ' This applies only to ASRX targets upgraded from internal versions below 5.
                 If (m_SourceIntVer < 5) And (m_TargetProduct = "ASRX") Then
-                    Dim sAppCompat As String = ProjNode.GetAttribute("AppCompat")
                     Dim sProgramLanguage = ProjNode.GetAttribute("ProgramLanguage")
                     ' Any language other than VB, including an empty attribute, gets the cshtml
                     ' layout files.

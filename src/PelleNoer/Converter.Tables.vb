@@ -61,7 +61,6 @@ Partial Public Class Converter
         ' right after it. An empty list still inserts a line break.
         Dim re As Regex = New Regex("{")
         Dim arrays As String = ""
-        Dim props As String = ""
         For Each name As String In names
             arrays += vbTab + name + " = " + name + "?->toArray();" + vbCrLf
         Next name
@@ -269,29 +268,29 @@ Partial Public Class Converter
                         ' Page name changed => update return page for version lower than 5
                         If m_UpgradeRequired And m_AllowUpgrade And _
                             m_SourceIntVer < 5 And m_TargetIntVer >= 5 And m_TargetProduct = "PHP" Then
-                            Dim v As String = DirectCast(tableNode, XmlElement).GetAttribute("TblName")
-                            Dim x As String = DirectCast(tableNode, XmlElement).GetAttribute("TblVar")
+                            Dim tblName As String = DirectCast(tableNode, XmlElement).GetAttribute("TblName")
+                            Dim tblVar As String = DirectCast(tableNode, XmlElement).GetAttribute("TblVar")
                             ' A table without TblVar skips every remaining step for this table in
                             ' this pass, not just the return page rewrite, because Continue For
                             ' moves on to the next table node.
-                            If String.IsNullOrEmpty(x) Then
+                            If String.IsNullOrEmpty(tblVar) Then
                                 Continue For
                             Else
                                 ' With Option Compare Text this name match ignores case, so a
                                 ' SecTbl of "Users" matches a TblName of "users".
-                                If v = CurUserTbl Then UserTblVar = x
+                                If tblName = CurUserTbl Then UserTblVar = tblVar
                             End If
                             Dim s As String = DirectCast(tableNode, XmlElement).GetAttribute("TblAddReturnPage")
                             If Not String.IsNullOrEmpty(s) Then
                                 ' For example, with TblVar "orders", "$orders->getUrl()" becomes
                                 ' "$this->getUrl()". Replace is case-sensitive, so "$Orders->" is
                                 ' not changed.
-                                s = s.Replace("$" & x & "->", "$this->")
+                                s = s.Replace("$" & tblVar & "->", "$this->")
                                 DirectCast(tableNode, XmlElement).SetAttribute("TblAddReturnPage", s)
                             End If
                             s = DirectCast(tableNode, XmlElement).GetAttribute("TblEditReturnPage")
                             If Not String.IsNullOrEmpty(s) Then
-                                s = s.Replace("$" & x & "->", "$this->")
+                                s = s.Replace("$" & tblVar & "->", "$this->")
                                 DirectCast(tableNode, XmlElement).SetAttribute("TblEditReturnPage", s)
                             End If
                             Dim Loaded As String = DirectCast(tableNode, XmlElement).GetAttribute("TblLoaded")
@@ -300,12 +299,12 @@ Partial Public Class Converter
                                     If fieldNode.Name.ToLower() = "field" Then
                                         s = DirectCast(fieldNode, XmlElement).GetAttribute("FldTagAPrefix")
                                         If Not String.IsNullOrEmpty(s) Then
-                                            s = s.Replace("$" & x & "->", "$this->")
+                                            s = s.Replace("$" & tblVar & "->", "$this->")
                                             DirectCast(fieldNode, XmlElement).SetAttribute("FldTagAPrefix", s)
                                         End If
                                         s = DirectCast(fieldNode, XmlElement).GetAttribute("FldTagASuffix")
                                         If Not String.IsNullOrEmpty(s) Then
-                                            s = s.Replace("$" & x & "->", "$this->")
+                                            s = s.Replace("$" & tblVar & "->", "$this->")
                                             DirectCast(fieldNode, XmlElement).SetAttribute("FldTagASuffix", s)
                                         End If
                                     End If
