@@ -17,7 +17,7 @@ Partial Public Class Converter
     ''' earlier steps.
     ''' </summary>
     Private Sub ProcessFieldSettings(ByRef ProjNode As XmlElement)
-        Dim sFldLoaded As String
+        Dim sTblLoaded As String
         Dim sTblName As String
         Dim sFldName As String
         Dim sFldDefault As String
@@ -77,11 +77,11 @@ Partial Public Class Converter
             If child0.Name.ToLower = "database" Then
                 For Each child1 As XmlNode In child0.ChildNodes
                     If child1.Name.ToLower = "table" Then
-                        sFldLoaded = CType(child1, XmlElement).GetAttribute("TblLoaded")
+                        sTblLoaded = CType(child1, XmlElement).GetAttribute("TblLoaded")
                         sTblName = CType(child1, XmlElement).GetAttribute("TblName")
                         ' Only tables with TblLoaded "1" are converted; fields of other tables are
                         ' left as stored.
-                        If sFldLoaded = "1" Then
+                        If sTblLoaded = "1" Then
                             If m_UpgradeRequired And m_AllowUpgrade And m_SourceIntVer < 10 And m_TargetIntVer >= 10 Then
                                 sFldDefault = CType(child1, XmlElement).GetAttribute("TblFilter")
                                 ' TblFilter is converted for both ASPX and ASRX targets, but the

@@ -76,13 +76,13 @@ Partial Public Class Converter
 					' The first child of each properties element must be a CDATA section holding a
 					' JSON array of AGProperty. Any other node makes the cast throw.
 					Dim tmpJSON = CType(propsNode.FirstChild, XmlCDataSection).Data
-					Dim ScriptProps As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(tmpJSON)
-					Dim ScriptAlgo As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAlgorithm")
+					Dim projectProps As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(tmpJSON)
+					Dim jwtAlgorithm As AGProperty = projectProps.Find(Function(x) x.Id = "ApiJwtAlgorithm")
 					' Properties that are absent are left absent rather than added.
-					If ScriptAlgo IsNot Nothing Then ScriptAlgo.Value = "HS512"
-					Dim ScriptHeader As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAuthHeader")
-					If ScriptHeader IsNot Nothing Then ScriptHeader.Value = "X-Authorization"
-					tmpJSON = JsonConvert.SerializeObject(ScriptProps)
+					If jwtAlgorithm IsNot Nothing Then jwtAlgorithm.Value = "HS512"
+					Dim jwtAuthHeader As AGProperty = projectProps.Find(Function(x) x.Id = "ApiJwtAuthHeader")
+					If jwtAuthHeader IsNot Nothing Then jwtAuthHeader.Value = "X-Authorization"
+					tmpJSON = JsonConvert.SerializeObject(projectProps)
 					CType(propsNode.FirstChild, XmlCDataSection).Data = tmpJSON
 				End If
 			Next
@@ -196,12 +196,12 @@ Partial Public Class Converter
 			For Each propsNode As XmlNode In oNode.ChildNodes
 				If propsNode.Name.ToLower = "properties" Then
 					Dim tmpJSON = CType(propsNode.FirstChild, XmlCDataSection).Data
-					Dim ScriptProps As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(tmpJSON)
-					Dim ScriptAlgo As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAlgorithm")
-					If ScriptAlgo IsNot Nothing Then ScriptAlgo.Value = "HmacSha256"
-					Dim ScriptHeader As AGProperty = ScriptProps.Find(Function(x) x.Id = "ApiJwtAuthHeader")
-					If ScriptHeader IsNot Nothing Then ScriptHeader.Value = "Authorization"
-					tmpJSON = JsonConvert.SerializeObject(ScriptProps)
+					Dim projectProps As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(tmpJSON)
+					Dim jwtAlgorithm As AGProperty = projectProps.Find(Function(x) x.Id = "ApiJwtAlgorithm")
+					If jwtAlgorithm IsNot Nothing Then jwtAlgorithm.Value = "HmacSha256"
+					Dim jwtAuthHeader As AGProperty = projectProps.Find(Function(x) x.Id = "ApiJwtAuthHeader")
+					If jwtAuthHeader IsNot Nothing Then jwtAuthHeader.Value = "Authorization"
+					tmpJSON = JsonConvert.SerializeObject(projectProps)
 					CType(propsNode.FirstChild, XmlCDataSection).Data = tmpJSON
 				End If
 			Next

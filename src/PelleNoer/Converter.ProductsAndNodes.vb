@@ -579,8 +579,8 @@ Partial Public Class Converter
         Dim arrScope As String()
         Dim arrVer() As String
         Dim strVer As String = ""
-        Dim dVer1 As Double
-        Dim dVer2 As Double
+        Dim dMaxVer As Double
+        Dim dMinVer As Double
 
         'Return True if the scope value is null or specifies All
         If sScope.ToLower = "all" Or sScope = "" Then Return True
@@ -594,7 +594,7 @@ Partial Public Class Converter
 
             If arrVer.GetUpperBound(0) >= 2 Then
                 'Check Scope for specified product, version between and including min version and max version
-                If Double.TryParse(arrVer(1), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture.NumberFormat, dVer2) And Double.TryParse(arrVer(2), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture.NumberFormat, dVer1) Then
+                If Double.TryParse(arrVer(1), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture.NumberFormat, dMinVer) And Double.TryParse(arrVer(2), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture.NumberFormat, dMaxVer) Then
                     strVer = m_TargetVersion
                     ' The range is inclusive on both ends: target >= min and max >= target.
                     If arrVer(0).ToLower = m_TargetProduct.ToLower And CheckVersion(strVer, arrVer(1)) And CheckVersion(arrVer(2), strVer) Then
@@ -603,7 +603,7 @@ Partial Public Class Converter
                 End If
             ElseIf arrVer.GetUpperBound(0) >= 1 Then
                 'Check Scope for specified product, version greater then and including min version
-                If Double.TryParse(arrVer(1), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture.NumberFormat, dVer2) Then
+                If Double.TryParse(arrVer(1), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture.NumberFormat, dMinVer) Then
                     strVer = m_TargetVersion
                     If arrVer(0).ToLower = m_TargetProduct.ToLower And CheckVersion(strVer, arrVer(1)) Then
                         Return True
