@@ -122,9 +122,9 @@ Partial Public Class Converter
         If m_UpgradeRequired And m_AllowUpgrade And _
             m_SourceIntVer < 5 And m_TargetIntVer >= 5 And m_TargetPrdType = 1 Then
             ' Set no user level menu 
-            Dim msv As String = ProjNode.GetAttribute("NoUserLevelCompat")
+            Dim noUserLevelCompat As String = ProjNode.GetAttribute("NoUserLevelCompat")
             ' An existing NoUserLevelCompat value is kept. Only a missing or empty one is set.
-            If String.IsNullOrEmpty(msv) Then
+            If String.IsNullOrEmpty(noUserLevelCompat) Then
                 ProjNode.SetAttribute("NoUserLevelCompat", "0")
             End If
 
@@ -145,7 +145,7 @@ Partial Public Class Converter
                                     End If
                                 End If
                                 Dim security As String = DirectCast(tableNode, XmlElement).GetAttribute("TblSecurity")
-                                Dim mstr As String = ""
+                                Dim newSecurity As String = ""
                                 If Not String.IsNullOrEmpty(security) Then
                                     ' TblSecurity holds entries separated by ";", each as
                                     ' "ProjID,UserLevel,Rights". For example "{id},-1,8;{id},2,0"
@@ -166,22 +166,22 @@ Partial Public Class Converter
                                                 If AllowView Then
                                                     a3 = Convert.ToString(uplvl Or 32 Or 64)
                                                 End If
-                                                If Not String.IsNullOrEmpty(mstr) Then
-                                                    mstr += ";"
+                                                If Not String.IsNullOrEmpty(newSecurity) Then
+                                                    newSecurity += ";"
                                                 End If
-                                                mstr += a1 & "," & a2 & "," & a3
+                                                newSecurity += a1 & "," & a2 & "," & a3
                                             End If
                                         Else
-                                            If Not String.IsNullOrEmpty(mstr) Then
-                                                mstr += ";"
+                                            If Not String.IsNullOrEmpty(newSecurity) Then
+                                                newSecurity += ";"
                                             End If
-                                            mstr += arrTemp(i)
+                                            newSecurity += arrTemp(i)
                                         End If
                                     Next
                                 End If
                                 ' This is written even when nothing changed. An empty or missing
                                 ' TblSecurity becomes an empty attribute.
-                                DirectCast(tableNode, XmlElement).SetAttribute("TblSecurity", mstr)
+                                DirectCast(tableNode, XmlElement).SetAttribute("TblSecurity", newSecurity)
                             End If
                         End If
                     Next

@@ -150,24 +150,24 @@ Partial Public Class Converter
             m_NodeType = oXmlRoot.Name.ToLower
             If m_NodeType.ToLower = "project" Then
                 ' merge related project
-                Dim iRelatedProj As String = oXmlRoot.GetAttribute("AppRelatedProject")
-                If Not String.IsNullOrEmpty(iRelatedProj) Then
+                Dim sRelatedProj As String = oXmlRoot.GetAttribute("AppRelatedProject")
+                If Not String.IsNullOrEmpty(sRelatedProj) Then
                     ' Runs before the check below, which reads m_TargetIntVer and m_TargetPrdType.
                     LoadSourceProduct(sFile, oXmlRoot)
                     SetupIntVersion()
                     ' Related projects are merged only for internal version 12 or later with
                     ' product type 1. And evaluates all three operands, so File.Exists always
                     ' runs.
-                    If File.Exists(iRelatedProj) And m_TargetIntVer >= 12 And m_TargetPrdType = 1 Then
+                    If File.Exists(sRelatedProj) And m_TargetIntVer >= 12 And m_TargetPrdType = 1 Then
                         ' The related file is loaded twice into separate documents. The import
                         ' copy is converted and merged into the main project. The save copy keeps
                         ' the unconverted content, which is edited and written back over the
                         ' related file.
                         oXmlRelatedDocImport = New XmlDocument
-                        oXmlRelatedDocImport.Load(iRelatedProj)
+                        oXmlRelatedDocImport.Load(sRelatedProj)
                         oXmlRelatedRootImport = oXmlRelatedDocImport.DocumentElement
                         oXmlRelatedDocSave = New XmlDocument
-                        oXmlRelatedDocSave.Load(iRelatedProj)
+                        oXmlRelatedDocSave.Load(sRelatedProj)
                         oXmlRelatedRootSave = oXmlRelatedDocSave.DocumentElement
                         ' ProjID is read before the related project is converted. It replaces the
                         ' file path as the main project's AppRelatedProject value.
@@ -176,7 +176,7 @@ Partial Public Class Converter
                             If ImportReportProject = "1" Then
                                 ' The related project is converted with its own source product and
                                 ' version.
-                                LoadSourceProduct(iRelatedProj, oXmlRelatedRootImport)
+                                LoadSourceProduct(sRelatedProj, oXmlRelatedRootImport)
                                 SetupIntVersion()
                                 ' Points at the related document while it is converted, and is set
                                 ' back to the main document afterwards.
@@ -213,7 +213,7 @@ Partial Public Class Converter
                                     End If
                                     ' Overwrites the related project file in place; the import
                                     ' copy is never saved.
-                                    oXmlRelatedDocSave.Save(iRelatedProj)
+                                    oXmlRelatedDocSave.Save(sRelatedProj)
                                 End If
                             End If
                         End If
