@@ -171,8 +171,8 @@ Partial Public Class Converter
                                         ' Group-by type "n" counts as no grouping; any other
                                         ' non-empty type, a date search or a filter name makes
                                         ' this a date search field.
-                                        Dim isdatesearch As Boolean = IIf(Not String.IsNullOrEmpty(sFldDateSearch) Or Not String.IsNullOrEmpty(sFldFilterName) Or _
-                                            (Not String.IsNullOrEmpty(sFldGroupByType) AndAlso sFldGroupByType <> "n"), True, False)
+                                        Dim isdatesearch As Boolean = Not String.IsNullOrEmpty(sFldDateSearch) Or Not String.IsNullOrEmpty(sFldFilterName) Or _
+                                            (Not String.IsNullOrEmpty(sFldGroupByType) AndAlso sFldGroupByType <> "n")
                                         ' The Table check on FldSelectType uses String.Compare
                                         ' without ignoreCase and so is case-sensitive, unlike the
                                         ' tag checks. A date search field qualifies whatever its
@@ -505,7 +505,7 @@ Partial Public Class Converter
                                             ' The first child of Properties must be a CDATA
                                             ' section holding a JSON array of AGProperty; any
                                             ' other node type makes this cast throw.
-                                            Dim jsonString As String = (CType(oGreatGrandChildNode.FirstChild, XmlCDataSection)).Data
+                                            Dim jsonString As String = CType(oGreatGrandChildNode.FirstChild, XmlCDataSection).Data
                                             Dim listExtProject As List(Of AGProperty) = JsonConvert.DeserializeObject(Of List(Of AGProperty))(jsonString)
                                             Dim findAGProperty As AGProperty
                                             ' Find returns only the first match, so only one
